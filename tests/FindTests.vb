@@ -13,12 +13,12 @@ Public Class FindTests
 
     <Fact>
     Public Sub FindsContentDocumentNamesAndFolderNamesInAFolderPlace()
-        fx.Write("p/apple.txt", "no fruit")
-        fx.Write("p/notes.txt", "an apple a day")
-        fx.Write("p/apple_pie.txt", "apple")
-        fx.Write("p/apple_dir/inner.txt", "apple inside")
-        fx.Write("p/prog.exe", "apple")
-        Assert.Equal(OpenState.OpenedAsPlace, fx.Open(Path.Combine(fx.Folder, "p")))
+        fx.Write("p\apple.txt", "no fruit")
+        fx.Write("p\notes.txt", "an apple a day")
+        fx.Write("p\apple_pie.txt", "apple")
+        fx.Write("p\apple_dir\inner.txt", "apple inside")
+        fx.Write("p\prog.exe", "apple")
+        Assert.Equal(OpenState.OpenedAsPlace, fx.Open(fx.Folder & "\p"))
 
         Dim lst As List(Of Result) = fx.Run("apple", SearchAction.Find)
 
@@ -50,9 +50,9 @@ Public Class FindTests
 
     <Fact>
     Public Sub TechniqueMatchCaseAndTypesDecideWhatMatches()
-        fx.Write("p/a.txt", "axb")
-        fx.Write("p/b.log", "Apple")
-        fx.Open(Path.Combine(fx.Folder, "p"))
+        fx.Write("p\a.txt", "axb")
+        fx.Write("p\b.log", "Apple")
+        fx.Open(fx.Folder & "\p")
         fx.se.SearchInDocumentName = False
         fx.se.SearchInFolderName = False
 
@@ -107,9 +107,9 @@ Public Class FindTests
 
     <Fact>
     Public Sub ADocumentOverTheSizeLimitIsNotRead()
-        fx.Write("p/small.txt", "apple")
-        fx.Write("p/large.txt", "apple" & New String("x"c, 100))
-        fx.Open(Path.Combine(fx.Folder, "p"))
+        fx.Write("p\small.txt", "apple")
+        fx.Write("p\large.txt", "apple" & New String("x"c, 100))
+        fx.Open(fx.Folder & "\p")
         fx.se.SizeLimitMB = 0.00005
 
         Dim lst As List(Of Result) = fx.Run("apple", SearchAction.Find)

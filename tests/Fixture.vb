@@ -1,6 +1,7 @@
 ''' <summary>
-''' A temporary folder and an engine set up the way the window program sets one up. The engine
-''' reports from its own threads, so Run collects results until the run has ended.
+''' A temporary folder and an engine set up the way the window program sets one up. Paths are
+''' written with backslashes, as on Windows; MONO_IOMAP maps them. The engine reports from its own
+''' threads, so Run collects results until the run has ended.
 ''' </summary>
 Public Class Fixture
     Implements IDisposable
@@ -9,7 +10,7 @@ Public Class Fixture
     Public se As PlacerEngine
 
     Public Sub New()
-        Folder = Path.Combine(Path.GetTempPath(), "placer" & Guid.NewGuid.ToString("N"))
+        Folder = Path.GetTempPath().Replace("/", "\") & "placer" & Guid.NewGuid.ToString("N")
         Directory.CreateDirectory(Folder)
         se = NewEngine()
     End Sub
@@ -17,7 +18,7 @@ Public Class Fixture
     Public Function NewEngine() As PlacerEngine
         Dim e As New PlacerEngine
         e.Clear()
-        e.SaveToFolder = Path.Combine(Folder, "saved")
+        e.SaveToFolder = Folder & "\saved"
         Return e
     End Function
 
@@ -25,8 +26,8 @@ Public Class Fixture
     ''' Writes a document under the fixture folder, making its folders, and returns its path.
     ''' </summary>
     Public Function Write(ByVal RelativePath As String, ByVal Text As String) As String
-        Dim strPath As String = Path.Combine(Folder, RelativePath)
-        Directory.CreateDirectory(Path.GetDirectoryName(strPath))
+        Dim strPath As String = Folder & "\" & RelativePath
+        Directory.CreateDirectory(strPath.Substring(0, strPath.LastIndexOf("\")))
         File.WriteAllText(strPath, Text)
         Return strPath
     End Function
@@ -41,7 +42,10 @@ Public Class Fixture
         Return Run(Action)
     End Function
 
-    Public Function Run(ByVal Action As SearchAction) As List(Of Result)
+    ''' <summary>
+    ''' With StopAtOnce the run is stopped right after it starts, as the Stop button does.
+    ''' </summary>
+    Public Function Run(ByVal Action As SearchAction, Optional ByVal StopAtOnce As Boolean = False) As List(Of Result)
         Dim lst As New List(Of Result)
         Dim evDone As New Threading.ManualResetEvent(False)
         Dim h As PlacerEngine.ResultSentEventHandler =
@@ -54,12 +58,25 @@ Public Class Fixture
             End Sub
         AddHandler se.ResultSent, h
         se.StartSearching(Action)
+        If StopAtOnce Then se.StopSearching()
         Assert.True(evDone.WaitOne(60000), "The run did not end.")
         RemoveHandler se.ResultSent, h
         ' Completed is sent just before the engine takes settings again.
         Do While se.IsBusy
             Threading.Thread.Sleep(10)
         Loop
+        Return lst
+    End Function
+
+    ''' <summary>
+    ''' Collects what the engine sends while Action runs on the caller's thread, such as Undo.
+    ''' </summary>
+    Public Function Collect(ByVal Action As Action) As List(Of Result)
+        Dim lst As New List(Of Result)
+        Dim h As PlacerEngine.ResultSentEventHandler = Sub(source As Object, r As Result) lst.Add(r)
+        AddHandler se.ResultSent, h
+        Action()
+        RemoveHandler se.ResultSent, h
         Return lst
     End Function
 

@@ -2147,8 +2147,8 @@ ContinueLine:
         strSession = ""
         If xCT.GetAddressType(Address) = AddressType.Folder Then
             strContainers = xCT.GetContents(Address, "*" & strResultExt, False)
-            Dim intCounter As Integer = 0
             For Each strContainer As String In strContainers
+                Dim intCounter As Integer = 0
                 xdRestore.Load(strContainer)
                 strSession = xdRestore.SelectSingleNode("Search").Attributes("sessionId").InnerText
                 strLocation = xdRestore.SelectSingleNode("Search/Location/Base/Path").InnerText
@@ -2192,12 +2192,12 @@ ContinueLine:
                         rReturn.OriginalPosition = nlResults(intResults)("OriginalPosition").InnerText
                         rReturn.Position = nlResults(intResults)("Position").InnerText
                         boolRenamedContainer = False
-                        If nlResults(nlResults.Count - 1 - intResults)("Position").InnerText = "" Then
+                        If nlResults(intResults)("Position").InnerText = "" Then
                             strBackupLocation = strOriginalLocation
                             strTargetLocation = strLocation
                         Else
-                            strBackupLocation = bc.RightTrimSlash(strLocation & "\" & nlResults(nlResults.Count - 1 - intResults)("OriginalPosition").InnerText)
-                            strTargetLocation = bc.RightTrimSlash(strLocation & "\" & nlResults(nlResults.Count - 1 - intResults)("Position").InnerText)
+                            strBackupLocation = bc.RightTrimSlash(strLocation & "\" & nlResults(intResults)("OriginalPosition").InnerText)
+                            strTargetLocation = bc.RightTrimSlash(strLocation & "\" & nlResults(intResults)("Position").InnerText)
                         End If
                         If rReturn.Type = Result.ResultType.DocumentName Then
                             boolRenamedContainer = xContainerType.RenameItem(strTargetLocation, strBackupLocation, False)
@@ -2233,7 +2233,7 @@ ContinueLine:
                     nlResults = xdRestore.SelectNodes("//Result[Type = 'FolderName']")
                     Dim intLoop As Integer
                     For intLoop = 0 To nlResults.Count - 1
-                        rReturn.Id = CLng(nlResults(intLoop)("Id").InnerText)
+                        rReturn.Id = CLng(nlResults(nlResults.Count - 1 - intLoop)("Id").InnerText)
                         ' Folder renames are undone from the last recorded back to the first. A
                         ' deeper folder, whose position holds its parent's new name, is renamed
                         ' back before its parent.
@@ -2299,7 +2299,7 @@ ContinueLine:
             Dim nNode As XmlNode
             Dim intScan As Integer
             For intScan = 0 To strFolder.Split("\").Length - 2
-                strResult &= strFolder.Substring(strFolder.LastIndexOf("\"))
+                strResult = strFolder.Substring(strFolder.LastIndexOf("\")) & strResult
                 strFolder = bc.GetParentFolder(strFolder)
                 ' The XPath literal uses single quotes unless the folder name holds an apostrophe;
                 ' then it uses double quotes.
