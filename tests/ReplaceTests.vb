@@ -113,8 +113,9 @@ Public Class ReplaceTests
 
     <Fact>
     Public Sub StopEndsAChangeBeforeEveryDocumentIsChanged()
+        ' The stop is seen when the walk moves on to the next folder.
         For i As Integer = 0 To 299
-            fx.Write("big\d" & i & ".txt", "apple")
+            fx.Write("big\s" & (i Mod 3) & "\d" & i & ".txt", "apple")
         Next
         fx.Open(fx.Folder & "\big")
         fx.se.ReplaceWithText = "pear"
@@ -125,6 +126,6 @@ Public Class ReplaceTests
         Dim intStopped As Integer = lst.FindIndex(Function(r) r.Type = Result.ResultType.Stopped)
         Assert.InRange(intStopped, 0, lst.Count - 2)
         Assert.Equal(Result.ResultType.Completed, lst.Last.Type)
-        Assert.Contains(Directory.GetFiles(fx.Folder & "\big"), Function(f) File.ReadAllText(f) = "apple")
+        Assert.Contains(Directory.GetFiles(fx.Folder & "\big", "*", SearchOption.AllDirectories), Function(f) File.ReadAllText(f) = "apple")
     End Sub
 End Class
