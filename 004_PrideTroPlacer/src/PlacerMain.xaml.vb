@@ -192,7 +192,7 @@ Partial Public Class PlacerMain
     ''' while it has room, and ends the run on a terminal result.
     ''' </summary>
     Public Sub GetResultWorker(ByVal res As Search.Result)
-        If res.Type = Result.ResultType.InputError Then
+        If res.Type = Result.ResultType.NoContent Or res.Type = Result.ResultType.NoPlaces Or res.Type = Result.ResultType.NoCriteria Then
             MessageBox.Show(res.Message)
         Else
             Dim intIndex As Integer
@@ -205,7 +205,7 @@ Partial Public Class PlacerMain
                 p = lvPlaces.Items(intIndex)
                 If p.Address = res.OriginalPath Then
                     ' A start notice only refreshes the summary and never adds a result row.
-                    If res.Type = Result.ResultType.SearchStarted Then Exit For
+                    If res.Type = Result.ResultType.Started Then Exit For
                     ' Forces exactly one selected place, so that SelectedItems(0) below is the
                     ' place whose results are shown.
                     If lvPlaces.SelectedItems.Count = 0 Then
@@ -221,8 +221,8 @@ Partial Public Class PlacerMain
                         Dim SelectedItem As UI.PlaceListItem = lvPlaces.SelectedItems(0)
                         If res.OriginalPath = SelectedItem.Address Then
                             ShowResults(res.Found > 0, True)
-                            If res.Type <> Result.ResultType.LocationError And _
-                               res.Type <> Result.ResultType.AllSearchesCompleted Then
+                            If res.Type <> Result.ResultType.PlaceNotFound And res.Type <> Result.ResultType.NoPermission And _
+                               res.Type <> Result.ResultType.Completed Then
                                 ShowItem(res)
                                 If res.Found = 0 Then intNonResults += 1
                             End If
@@ -240,11 +240,11 @@ Partial Public Class PlacerMain
             Next intIndex
             ' Throttle: a place's summary is rewritten at most once until tResult_Tick removes its
             ' path again. Start and error notices always pass.
-            If lstrPaused.IndexOf(res.OriginalPath) = -1 Or res.Type = Result.ResultType.SearchStarted Or res.Type = Result.ResultType.LocationError Then
+            If lstrPaused.IndexOf(res.OriginalPath) = -1 Or res.Type = Result.ResultType.Started Or res.Type = Result.ResultType.PlaceNotFound Or res.Type = Result.ResultType.NoPermission Then
                 Try
-                    If res.Type = Result.ResultType.SearchStarted Then
+                    If res.Type = Result.ResultType.Started Then
                         p.Summary = se.ActionText(se.Action) & " 0 items...."
-                    ElseIf res.Type = Result.ResultType.LocationError Then
+                    ElseIf res.Type = Result.ResultType.PlaceNotFound Or res.Type = Result.ResultType.NoPermission Then
                         p.Summary = res.Message
                     ElseIf res.Found > 0 Then
                         p.Summary = se.ActionText(se.Action) & " " & (res.Id + 1).ToString & " items......"
@@ -266,7 +266,7 @@ Partial Public Class PlacerMain
                 End Try
             End If
             ' These types end the run. SearchFinished resets the timer and the buttons.
-            If res.Type = Result.ResultType.AllSearchesCompleted Or res.Type = Result.ResultType.SearchPaused Or res.Type = Result.ResultType.SearchCancelledByOperator Then
+            If res.Type = Result.ResultType.Completed Or res.Type = Result.ResultType.Stopped Then
                 SearchFinished(res)
             End If
         End If
@@ -299,11 +299,11 @@ Partial Public Class PlacerMain
     End Function
 
     ''' <summary>
-    ''' Copies progress messages (ChildrenFound, SearchingLocation) into the summary of the place
+    ''' Copies the summary of a place's run (its Total result) into the summary of the place
     ''' they belong to.
     ''' </summary>
     Private Sub CheckLocation(ByVal Res As Search.Result)
-        If Res.Type = Result.ResultType.ChildrenFound Or Res.Type = Result.ResultType.SearchingLocation Then
+        If Res.Type = Result.ResultType.Total Then
             Dim intIndex As Integer
             Dim p As New UI.PlaceListItem
             intIndex = 0
@@ -323,12 +323,11 @@ Partial Public Class PlacerMain
         ' Resets the tick interval after the back-off in tResult_Tick. Search sets its own start
         ' interval.
         tResult.Interval = 100
-        If Res.Type = Result.ResultType.AllSearchesCompleted Then
+        If Res.Type = Result.ResultType.Completed Then
             GetPages()
         Else
-            If Res.Type = Result.ResultType.SearchCompleted Or _
-               Res.Type = Result.ResultType.SearchPaused Or _
-               Res.Type = Result.ResultType.SearchCancelledByOperator Then
+            If Res.Type = Result.ResultType.Completed Or _
+               Res.Type = Result.ResultType.Stopped Then
             End If
         End If
         btnResults.IsEnabled = True
@@ -421,7 +420,7 @@ Partial Public Class PlacerMain
         Dim m As MenuItem = e.Source
         ' -1 marks the "Stop using regular expressions" item built in FillRegExMenu.
         If m.CommandParameter = -1 Then
-            se.Technique = SearchTechnique.Simple
+            se.Technique = SearchTechnique.Normal
             btnSpecial.Visibility = VisibilityCollapsed(False)
         Else
             ' The value is "text;offset". The text goes in at the caret, then the caret moves
@@ -643,7 +642,7 @@ Partial Public Class PlacerMain
                         ByVal ResultDocument As String, ByVal ResultMessage As String, ByVal ItemCount As Long, _
                         ByVal ContainerType As Search.Container)
         Dim AddrType As Search.AddressType = ContainerType.GetAddressType(Path)
-        If AddrType <> AddressType.None Then
+        If AddrType <> AddressType.NotFound Then
             Dim bmp As Svg.Bitmap
             Dim icn As Svg.Icon
             Dim img As System.Windows.Controls.Image
@@ -666,7 +665,7 @@ Partial Public Class PlacerMain
             li.IsFolder = (AddrType = AddressType.Folder)
             li.Summary = ResultMessage
             li.Address = Path
-            li.Count = ItemCount
+            li.ItemCount = ItemCount
             lvPlaces.Items.Add(li)
             lvPlaces.SelectedItems.Add(li)
             ShowPlaces(True)
@@ -688,13 +687,13 @@ Partial Public Class PlacerMain
         Dim li As New UI.ListItem
         Dim se As New Search.Container
         se = Me.se.Places.GetPlaceByAddress(strSelectedPlace).ContainerType
-        If Res.Type = Result.ResultType.Error Or _
-           se.GetAddressType(FullName) = AddressType.None Then
+        If Res.Type = Result.ResultType.ErrorResult Or _
+           se.GetAddressType(FullName) = AddressType.NotFound Then
             ' Error results and paths that no longer exist get a pale red background.
             li.BackgroundColor = "#FFFFF0F0"
         End If
         Dim resType As Search.AddressType = se.GetAddressType(FullName)
-        If resType = AddressType.File Then
+        If resType = AddressType.Document Then
             li.Name = bc.GetName(FullName, False)
         Else
             li.Name = bc.GetName(FullName, True)
@@ -821,7 +820,7 @@ Partial Public Class PlacerMain
             If Addresses.Length = 1 Then
                 Dim state As Search.OpenState
                 Dim at As Search.AddressType = ContainerType.GetAddressType(Addresses(0))
-                If at = AddressType.File Then
+                If at = AddressType.Document Then
                     If se.TestSearchDocument(Addresses(0)) Then
                         ' If the user cancels NewSearch, state keeps its default and nothing is
                         ' opened.
@@ -837,7 +836,7 @@ Partial Public Class PlacerMain
                     If state Then UpdatePlacesGrid()
                 End If
                 FillInputBoxes(state)
-                If state = OpenState.Replacement Then
+                If state = OpenState.OpenedAsSearch Then
                     ChangeTitle()
                     If se.ReplaceWithText = "" Then
                         Me.tcSearch.SelectedIndex = 0
@@ -857,10 +856,10 @@ Partial Public Class PlacerMain
                     se.Places.Add(New Search.Place(strAddress, True, se.GetContainerType("Windows")))
                 Next strAddress
                 UpdatePlacesGrid()
-                Return OpenState.AddPlaces
+                Return OpenState.OpenedAsPlace
             End If
         End If
-        Return OpenState.[Nothing]
+        Return OpenState.NotFound
     End Function
 
     ''' <summary>
@@ -868,7 +867,7 @@ Partial Public Class PlacerMain
     ''' TxtGridResized cuts text at the first CR while a box is 56 px or less.
     ''' </summary>
     Private Sub FillInputBoxes(ByVal stateOpened As Search.OpenState)
-        If stateOpened = OpenState.Replacement Then
+        If stateOpened = OpenState.OpenedAsSearch Then
             ClearUi()
             ' Only the first content entry is shown, matching GetContent, which writes a single
             ' entry.
@@ -883,7 +882,7 @@ Partial Public Class PlacerMain
             ShowUndo(se.IsUndoEnabled)
             se.IsSaved = True
             UpdatePlacesGrid()
-        ElseIf stateOpened = OpenState.AddPlaces Then
+        ElseIf stateOpened = OpenState.OpenedAsPlace Then
             UpdatePlacesGrid()
         End If
     End Sub
@@ -950,7 +949,7 @@ Partial Public Class PlacerMain
                     se.Content = GetContent()
                     se.ReplaceWithText = tbReplace.Text
                     If Replace Then
-                        se.StartSearching(SearchAction.Replacement)
+                        se.StartSearching(SearchAction.Change)
                     Else
                         se.StartSearching(SearchAction.Find)
                     End If
@@ -1024,7 +1023,7 @@ Partial Public Class PlacerMain
             If EditAddress Then
                 editCurrent.Text = li.Address
             Else
-                If i = AddressType.File Then
+                If i = AddressType.Document Then
                     editCurrent.Text = bc.GetName(li.Address, HasExtension)
                 Else
                     editCurrent.Text = bc.GetName(li.Address, True)
@@ -1036,7 +1035,7 @@ Partial Public Class PlacerMain
     Private Sub RenameInListView(ByVal lv As ListView, ByVal OriginalAddress As String, ByVal NewAddress As String, ByVal at As Search.AddressType)
         For Each p As UI.ListItem In lv.Items
             If p.Address = OriginalAddress Then
-                If at = AddressType.File Then
+                If at = AddressType.Document Then
                     p.Name = bc.GetName(NewAddress, False)
                 Else
                     p.Name = bc.GetName(NewAddress, True)
@@ -1067,11 +1066,11 @@ Partial Public Class PlacerMain
         If OldAddress <> NewAddress Then
             ' The old path is gone and the new one exists, so the item is only pointed at it and
             ' nothing is renamed.
-            If OldAddressType = AddressType.None Then
-                If NewAddressType <> AddressType.None Then
+            If OldAddressType = AddressType.NotFound Then
+                If NewAddressType <> AddressType.NotFound Then
                     boolIsDone = True
                 End If
-            ElseIf NewAddressType = AddressType.None Then
+            ElseIf NewAddressType = AddressType.NotFound Then
                 Dim r As MessageBoxResult = MessageBox.Show("Do you want to rename the " & _
                                                             OldAddressType.ToString.ToLower & _
                                                             " '" & bc.GetName(OldAddress, True) & _
@@ -1080,7 +1079,7 @@ Partial Public Class PlacerMain
                                                             MessageBoxButton.OKCancel, _
                                                             MessageBoxImage.Question)
                 If r = Windows.MessageBoxResult.OK Then
-                    If OldAddressType = AddressType.File Then
+                    If OldAddressType = AddressType.Document Then
                         boolIsDone = Cntnr.RenameItem(OldAddress, NewAddress, False)
                     Else
                         boolIsDone = Cntnr.RenameItem(OldAddress, NewAddress, True)
@@ -1096,7 +1095,7 @@ Partial Public Class PlacerMain
             If boolIsDone Then
                 ' The item keeps the type it had before the edit.
                 NewAddressType = OldAddressType
-                OldAddressType = AddressType.None
+                OldAddressType = AddressType.NotFound
                 If Not Place Is Nothing Then
                     Place.Address = NewAddress
                     Place.OriginalAddress = NewAddress
@@ -1111,7 +1110,7 @@ Partial Public Class PlacerMain
         End If
         ' The editor ends up showing the name of the final address, which is the new one on
         ' success and the old one otherwise.
-        If Cntnr.GetAddressType(OldAddress) = AddressType.File Then
+        If Cntnr.GetAddressType(OldAddress) = AddressType.Document Then
             editCurrent.Text = bc.GetName(bc.RightTrimSlash(OldAddress), False)
         Else
             editCurrent.Text = bc.GetName(bc.RightTrimSlash(OldAddress), True)
@@ -1609,6 +1608,25 @@ Partial Public Class PlacerMain
         ilszIconSize = CType(My.Settings.IconSize, ImageListSize)
         ilShell = New ShellImageList(ilszIconSize)
         cmShell = New ShellContextMenu
+    End Sub
+
+    ''' <summary>
+    ''' Posted by PlacerMain_Loaded: fills the regex menu, hooks WndProc into the window and leaves
+    ''' the window as a blank search shows it. A place the command line opened first is kept.
+    ''' </summary>
+    Private Sub Init()
+        FillRegExMenu()
+        cmRegEx.AddHandler(MenuItem.ClickEvent, New RoutedEventHandler(AddressOf RegexMenuItemClicked))
+        Interop.HwndSource.FromHwnd(New Interop.WindowInteropHelper(Me).Handle).AddHook(AddressOf WndProc)
+        If se Is Nothing OrElse se.Places.Count = 0 Then ClearUi()
+        tbSearch.Focus()
+    End Sub
+
+    ''' <summary>
+    ''' Keeps the window's position for SaveSettings.
+    ''' </summary>
+    Private Sub wMain_LocationChanged(ByVal sender As Object, ByVal e As System.EventArgs)
+        pWMain = New Wnd.Point(Left, Top)
     End Sub
 
     Private Sub PlacerMain_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles MyBase.Loaded

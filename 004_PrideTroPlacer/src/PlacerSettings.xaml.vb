@@ -101,7 +101,7 @@ Partial Public Class PlacerSettings : Inherits Window
     cbEnableUndo.IsChecked = se.IsUndoEnabled
     ' Only the RegEx technique shows as checked. Saving writes back either RegEx or Standard, so
     ' any other technique becomes Standard.
-    cbRegEx.IsChecked = (se.Technique = SearchTechnique.RegEx)
+    cbRegEx.IsChecked = (se.Technique = SearchTechnique.RegularExpression)
     cbReadOnly.IsChecked = se.IsReadOnlyProtectOn
 
   End Sub
@@ -119,9 +119,9 @@ Partial Public Class PlacerSettings : Inherits Window
     wParent.ShowUndo(boolIsUndo)
     '
     If cbRegEx.IsChecked = True Then
-      se.Technique = SearchTechnique.RegEx
+      se.Technique = SearchTechnique.RegularExpression
     Else
-      se.Technique = SearchTechnique.Standard
+      se.Technique = SearchTechnique.Normal
     End If
     '
     wParent.btnSpecial.Visibility = WindowHelper.VisibilityCollapsed(cbRegEx.IsChecked.GetValueOrDefault(False))

@@ -407,7 +407,7 @@ Public Class ShellContextMenu
         Dim ct As Container = se.GetContainerType("Windows")
         ' This check runs before any shell work, so an address the container doesn't recognise
         ' gets a message instead of nothing.
-        If ct.GetAddressType(Address) = AddressType.Unknown Then
+        If ct.GetAddressType(Address) = AddressType.NotFound Then
             MessageBox.Show("The address " + Address + " can't be found.")
             Return
         End If
