@@ -80,6 +80,17 @@ Public Class Fixture
         Return lst
     End Function
 
+    ''' <summary>
+    ''' Session ids have one-second resolution, so an undo waits for the next second to get a
+    ''' session of its own.
+    ''' </summary>
+    Public Sub WaitForNextSecond()
+        Dim intSecond As Integer = Now.Second
+        Do While Now.Second = intSecond
+            Threading.Thread.Sleep(20)
+        Loop
+    End Sub
+
     Public Shared Function OfType(ByVal Results As List(Of Result), ByVal Type As Result.ResultType) As List(Of Result)
         Return Results.Where(Function(r) r.Type = Type).ToList
     End Function

@@ -18,18 +18,11 @@ Public Class ReplaceTests
         Return fx.Folder & "\" & Name
     End Function
 
-    ''' <summary>
-    ''' Session ids have one-second resolution, so the undo waits for the next second to get a
-    ''' session of its own.
-    ''' </summary>
     Private Function Replace() As List(Of Result)
         fx.se.IsUndoEnabled = True
         fx.se.ReplaceWithText = "pear"
         Dim lst As List(Of Result) = fx.Run("apple", SearchAction.Change)
-        Dim intSecond As Integer = Now.Second
-        Do While Now.Second = intSecond
-            Threading.Thread.Sleep(20)
-        Loop
+        fx.WaitForNextSecond()
         Return lst
     End Function
 

@@ -46,10 +46,7 @@ Public Class WordTests
         Dim strXml As String = ReadDocx(strDoc)
         Assert.Contains("An pear &amp; more", strXml)
         Assert.Contains(strUntouched, strXml)
-        Dim intSecond As Integer = Now.Second
-        Do While Now.Second = intSecond
-            Threading.Thread.Sleep(20)
-        Loop
+        fx.WaitForNextSecond()
         fx.se.Undo()
         Assert.Equal(bytOriginal, File.ReadAllBytes(strDoc))
     End Sub
