@@ -99,8 +99,8 @@ Partial Public Class PlacerSettings : Inherits Window
     txtSizeLimit.Text = se.SizeLimitMB.ToString
     comboTypes.Text = se.DocumentTypes
     cbEnableUndo.IsChecked = se.IsUndoEnabled
-    ' Only the RegEx technique shows as checked. Saving writes back either RegEx or Standard, so
-    ' any other technique becomes Standard.
+    ' Only the RegularExpression technique shows as checked. Saving writes back either it or Normal, so
+    ' any other technique becomes Normal.
     cbRegEx.IsChecked = (se.Technique = SearchTechnique.RegularExpression)
     cbReadOnly.IsChecked = se.IsReadOnlyProtectOn
 
