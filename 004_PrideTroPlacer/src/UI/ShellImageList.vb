@@ -26,13 +26,11 @@ Namespace UI
         Private Declare Function ImageList_GetIcon Lib "comctl32.dll" (ByVal himl As IntPtr, ByVal i As Integer, ByVal flags As Integer) As IntPtr
         Private Declare Function DestroyIcon Lib "user32.dll" (ByVal hIcon As IntPtr) As Boolean
 
-        Private ilszSize As ImageListSize
-
         ''' <summary>
-        ''' Size is the size the program starts with; GetIcon takes the size of each call.
+        ''' Size is the size the program starts with. The shell keeps one list per size, so GetIcon
+        ''' asks for the size of each call and nothing is kept here.
         ''' </summary>
         Public Sub New(ByVal Size As ImageListSize)
-            ilszSize = Size
         End Sub
 
         ''' <summary>
