@@ -155,7 +155,7 @@ Partial Public Class PlacerMain
             Dim Place As Search.Place = se.Places.GetPlaceByAddress(strSelectedPlace)
             ShowResults(Place.ResultCount > 0, True)
             Dim resultsPerPage As Integer = My.Settings.ResultsPerPage
-            Pages = CInt(Math.Floor(Place.ResultCount / resultsPerPage))
+            Pages = CInt(Math.Floor(Math.Max(Place.ResultCount - 1, 0) / resultsPerPage))
             slPages.Maximum = Pages
             ' With a single page (maximum 0), the slider is collapsed.
             slPages.Visibility = VisibilityCollapsed(Pages <> 0)
