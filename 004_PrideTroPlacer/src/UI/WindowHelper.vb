@@ -82,14 +82,15 @@ Namespace UI
         End Function
 
         ''' <summary>
-        ''' Where composition is on, hides the window's own background so the glass frame shows;
-        ''' with SheetOfGlass the frame is extended over the whole window.
+        ''' Where composition is on and SheetOfGlass is set, hides the window's own background and
+        ''' extends the glass frame over the whole window. Without it the window keeps its painted
+        ''' background, as a transparent window with no glass behind it is drawn black.
         ''' </summary>
         Public Sub RemoveBackground(ByVal win As Window, ByVal SheetOfGlass As Boolean)
             If Not IsAero() Then Exit Sub
             Dim hwnd As IntPtr = New WindowInteropHelper(win).Handle
-            win.Background = Brushes.Transparent
             If SheetOfGlass Then
+                win.Background = Brushes.Transparent
                 HwndSource.FromHwnd(hwnd).CompositionTarget.BackgroundColor = Colors.Transparent
                 Dim m As New MARGINS With {.Left = -1, .Right = -1, .Top = -1, .Bottom = -1}
                 DwmExtendFrameIntoClientArea(hwnd, m)
