@@ -29,11 +29,12 @@ Namespace UI
         End Function
 
         ''' <summary>
-        ''' True while the window exists and has not been closed.
+        ''' True while the window has been shown and loaded and has not been closed; a window that
+        ''' OpenWindow has only just shown is not open yet.
         ''' </summary>
         Public Function IsWindowOpen(ByVal win As Window) As Boolean
             If win Is Nothing Then Return False
-            Return Application.Current.Windows.Cast(Of Window).Contains(win)
+            Return win.IsLoaded AndAlso Application.Current.Windows.Cast(Of Window).Contains(win)
         End Function
 
         ''' <summary>
