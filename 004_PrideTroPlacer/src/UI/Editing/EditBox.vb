@@ -8,7 +8,8 @@ Namespace UI.Editing
     ''' The inline editor of a row's name. It shows its text in a TextBlock named
     ''' PART_TextBlockPart; a click on that part of the selected row, or BeginEdit, swaps in a text
     ''' box. Enter or leaving the box ends the edit, Escape or CancelEdit cancels it. EditStarted
-    ''' and EditEnded bubble up from the EditBox, whose DataContext is the row's item.
+    ''' and EditEnded bubble up from the EditBox, whose DataContext is the row's item. The keys typed
+    ''' into the box stay in the EditBox, so the row's own key handlers don't act on them.
     ''' </summary>
     Public Class EditBox
         Inherits ContentControl
@@ -26,6 +27,7 @@ Namespace UI.Editing
         Private boolWasSelected As Boolean = False
         Private objValue As Object
         Private boolCancelled As Boolean
+        Private keyEnding As Key = Key.None
 
         Public Sub New()
             Dim g As New Grid
@@ -35,6 +37,7 @@ Namespace UI.Editing
             AddHandler tbView.PreviewMouseLeftButtonDown, AddressOf ViewMouseDown
             AddHandler tbView.MouseLeftButtonUp, AddressOf ViewMouseUp
             AddHandler txtEdit.KeyDown, AddressOf EditKeyDown
+            AddHandler txtEdit.KeyUp, AddressOf EditKeyUp
             AddHandler txtEdit.LostKeyboardFocus, Sub(sender As Object, e As KeyboardFocusChangedEventArgs) EndEdit()
         End Sub
 
@@ -96,6 +99,7 @@ Namespace UI.Editing
             If boolEditing Then Exit Sub
             boolEditing = True
             boolCancelled = False
+            keyEnding = Key.None
             objValue = Text
             tbView.Visibility = Visibility.Collapsed
             txtEdit.Visibility = Visibility.Visible
@@ -135,14 +139,23 @@ Namespace UI.Editing
             boolWasSelected = False
         End Sub
 
+        ''' <summary>
+        ''' Enter and Escape end the edit when they are let go, so that their KeyUp stays here too.
+        ''' </summary>
         Private Sub EditKeyDown(ByVal sender As Object, ByVal e As KeyEventArgs)
-            If e.Key = Key.Enter Then
-                EndEdit()
-                e.Handled = True
-            ElseIf e.Key = Key.Escape Then
-                CancelEdit()
+            If e.Key = Key.Enter Or e.Key = Key.Escape Then
+                keyEnding = e.Key
                 e.Handled = True
             End If
+        End Sub
+
+        Private Sub EditKeyUp(ByVal sender As Object, ByVal e As KeyEventArgs)
+            If e.Key = Key.Enter And keyEnding = Key.Enter Then
+                EndEdit()
+            ElseIf e.Key = Key.Escape And keyEnding = Key.Escape Then
+                CancelEdit()
+            End If
+            e.Handled = True
         End Sub
 
     End Class
