@@ -668,6 +668,7 @@ Partial Public Class PlacerMain
             li.ItemCount = ItemCount
             lvPlaces.Items.Add(li)
             lvPlaces.SelectedItems.Add(li)
+            strSelectedPlace = Path
             ShowPlaces(True)
             ' Passing Nothing re-evaluates the action buttons without marking the search unsaved.
             InputChanged(Nothing)
@@ -1096,9 +1097,12 @@ Partial Public Class PlacerMain
                 ' The item keeps the type it had before the edit.
                 NewAddressType = OldAddressType
                 OldAddressType = AddressType.NotFound
+                ' Only the place whose own address was edited is re-pointed.
+                Place = se.Places.GetPlaceByAddress(OldAddress)
                 If Not Place Is Nothing Then
                     Place.Address = NewAddress
                     Place.OriginalAddress = NewAddress
+                    If strSelectedPlace = OldAddress Then strSelectedPlace = NewAddress
                 End If
                 li.Address = NewAddress
                 RenameInListView(lvPlaces, OldAddress, NewAddress, NewAddressType)
