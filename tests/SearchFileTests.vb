@@ -93,6 +93,12 @@ Public Class SearchFileTests
         Dim c As Container = fx.se.GetContainerType("Windows")
         Dim strDoc As String = fx.Write("p\a.txt", "apple")
         fx.Write("p\sub\inner\b.txt", "apple")
+        fx.Write("p\b.txt", "pear")
+
+        ' A move the container refuses is reported, and the document stays.
+        Assert.False(c.RenameItem(strDoc, fx.Folder & "\p\b.txt", False))
+        Assert.False(c.MoveDocument(strDoc, fx.Folder & "\p\none\a.txt"))
+        Assert.Equal("apple", File.ReadAllText(strDoc))
 
         Assert.True(c.RenameItem(strDoc, fx.Folder & "\p\renamed.txt", False))
         Assert.True(File.Exists(fx.Folder & "\p\renamed.txt"))

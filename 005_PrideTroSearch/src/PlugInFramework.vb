@@ -144,8 +144,8 @@ Public Class Container
         End If
 
         Try
-            CreateContainer(strTempFolder & "\pwt")
-            If TestContentCreate(strTempFolder & "\pwt") Then DeleteContent(strTempFolder & "\pwt")
+            If Not CreateContainer(strTempFolder & "\pwt") Then boolResults = False
+            If TestContentCreate(strTempFolder & "\pwt") Then DeleteContent(strTempFolder & "\pwt") Else boolResults = False
 
         Catch
             boolResults = False
@@ -154,7 +154,7 @@ Public Class Container
         ' Runs even when the probe steps failed, so a partly created probe folder is still
         ' removed.
         Try
-            DeleteContainer(strTempFolder & "\pwt", True)
+            If Not DeleteContainer(strTempFolder & "\pwt", True) Then boolResults = False
         Catch
             boolResults = False
         End Try
@@ -171,7 +171,7 @@ Public Class Container
     Public Function DeleteFolder(ByVal SubFolder As String, ByVal CleanUp As Integer) As Boolean
         If Me.ContainerExists(SubFolder) Then
             Try
-                Me.DeleteContainer(SubFolder, True)
+                If Not Me.DeleteContainer(SubFolder, True) Then Return False
             Catch ex As Exception
                 Return False
             End Try
@@ -192,7 +192,7 @@ Public Class Container
 
     Public Function DeleteDocument(ByVal Address As String) As Boolean
         Try
-            Me.DeleteContent(Address)
+            If Not Me.DeleteContent(Address) Then Return False
         Catch ex As Exception
             Return False
         End Try
@@ -205,9 +205,9 @@ Public Class Container
     Public Function RenameItem(ByVal Address As String, ByVal NewAddress As String, ByVal IsFolder As Boolean) As Boolean
         Try
             If IsFolder Then
-                Me.MoveContainer(Address, NewAddress, True)
+                If Not Me.MoveContainer(Address, NewAddress, True) Then Return False
             Else
-                Me.MoveContent(Address, NewAddress, True)
+                If Not Me.MoveContent(Address, NewAddress, True) Then Return False
             End If
         Catch ex As Exception
             Return False
@@ -236,12 +236,12 @@ Public Class Container
             If Not Me.ContentExists(Path) Then
                 Return False
             ElseIf NewPath = "" Then
-                Me.DeleteContent(Path)
+                If Not Me.DeleteContent(Path) Then Return False
             ElseIf Me.ContentExists(NewPath) Then
-                Me.CopyContent(Path, NewPath, True)
+                If Not Me.CopyContent(Path, NewPath, True) Then Return False
                 Me.DeleteContent(Path)
             Else
-                Me.MoveContent(Path, NewPath, False)
+                If Not Me.MoveContent(Path, NewPath, False) Then Return False
             End If
             Return True
         Catch ex As Exception
