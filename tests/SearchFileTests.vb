@@ -9,8 +9,8 @@ Public Class SearchFileTests
 
     <Fact>
     Public Sub ASavedSearchOpensWithItsSettingsAndPlaces()
-        Dim strPlace As String = fx.Folder & "\p"
-        fx.Write("p\a.txt", "apple")
+        Dim strPlace As String = fx.Folder & "\p & <q>"
+        fx.Write("p & <q>\a.txt", "apple")
         fx.Open(strPlace)
         fx.se.Content.Add("a & <b>")
         fx.se.ReplaceWithText = "c & d"
@@ -41,6 +41,22 @@ Public Class SearchFileTests
         Assert.Equal(strPlace, se.Places.Items.Single.Address)
         Assert.Equal("My search", se.Title)
         Assert.Equal(strSearch, se.Recent(0).Address)
+    End Sub
+
+    <Fact>
+    Public Sub ASearchIdThatIsNotAFolderNameLeavesOtherFoldersAlone()
+        fx.Open(fx.Write("keep\sub\a.txt", "apple"))
+        fx.Run("apple", SearchAction.Find)
+        Dim strSearch As String = fx.Folder & "\s.rf"
+        fx.se.Save(strSearch)
+        Dim x As New Xml.XmlDocument
+        x.Load(strSearch)
+        x.DocumentElement.SetAttribute("id", "..\..\keep")
+        x.Save(strSearch)
+
+        Assert.Equal(OpenState.OpenedAsSearch, fx.Open(strSearch))
+
+        Assert.True(Directory.Exists(fx.Folder & "\keep\sub"))
     End Sub
 
     <Fact>
@@ -79,6 +95,12 @@ Public Class SearchFileTests
         fx.Open(fx.Folder & "\p1")
         fx.Open(fx.Folder & "\p2")
         fx.Run("apple", SearchAction.Find)
+        ' Each log is padded so that one byte is left after its last whole 200-byte block.
+        For Each strLog As String In Directory.GetFiles(fx.Folder & "\saved", "Path*.xml", SearchOption.AllDirectories)
+            Dim strText As String = File.ReadAllText(strLog)
+            Dim intPad As Integer = (201 - (strText.Length - strText.IndexOf("<Location>")) Mod 200) Mod 200
+            File.WriteAllText(strLog, strText.Replace("</Search>", New String(" "c, intPad) & "</Search>"))
+        Next
 
         For Each strMerged As String In {fx.se.MergeResults(""), fx.se.MergeResults(fx.Folder & "\all.xml")}
             Dim x As New Xml.XmlDocument

@@ -707,7 +707,10 @@ Public Class PlacerEngine
             Clear()
             Dim exError As Exception
             Try
-                strSearchId = xDoc.SelectSingleNode("Search").Attributes("id").Value
+                ' The id names this search's folder under the sessions folder, so an id that is not
+                ' a plain folder name is not taken, and the new id Clear made stays.
+                Dim strId As String = xDoc.SelectSingleNode("Search").Attributes("id").Value
+                If strId = bc.GetName(strId, True) And strId.Trim("."c) <> "" Then strSearchId = strId
                 strFindText = xDoc.SelectSingleNode("Search/Patterns/Find").InnerText
                 strReplacementText = xDoc.SelectSingleNode("Search/Patterns/Replace").InnerText
                 lstrContent.Add(strFindText)
@@ -896,7 +899,7 @@ Public Class PlacerEngine
         Try
             Dim arTemp As New ArrayList
             For Each Place As Place In plPlaces.Items
-                Dim strTemp As String = "<Path>" & Place.Address & "</Path>" & _
+                Dim strTemp As String = "<Path>" & XmlEncode(Place.Address) & "</Path>" & _
                                         "<Recurse>" & Place.Recurse.ToString & "</Recurse>"
                 arTemp.Add(strTemp)
             Next
@@ -920,14 +923,14 @@ Public Class PlacerEngine
             If (Not (lstrContent Is Nothing)) And (lstrContent.Count <> 0) Then strFind = lstrContent(0)
 
             Dim xDoc As New XmlDocument
-            ' Only the Find and Replace text goes through XmlEncode.
+            ' The Find and Replace text, the place paths and the types go through XmlEncode.
             xDoc.InnerXml = "<Search application=""" & strProductName & """ version=""" & strProductVersion & """ id=""" & strSearchId & """" & strCurrentBackup & _
                             "><Patterns>" & _
                             "<Find>" & XmlEncode(strFind) & "</Find>" & _
                             "<Replace>" & XmlEncode(strReplaceWith) & "</Replace>" & _
                             "</Patterns>" & _
                             "<Settings><OpenAction>" & strOpenAction & "</OpenAction><MatchCase>" & boolMatchCase.ToString & "</MatchCase><SearchType>" & [Enum].GetName(GetType(SearchTechnique), stCurrent) & _
-                            "</SearchType><ContentType>" & strContentType & "</ContentType><Backup>" & strBackup & "</Backup><Types>" & strTypes.Trim & "</Types>" & _
+                            "</SearchType><ContentType>" & strContentType & "</ContentType><Backup>" & strBackup & "</Backup><Types>" & XmlEncode(strTypes.Trim) & "</Types>" & _
                             "<SearchName>" & boolDocumentName.ToString & "</SearchName>" & _
                             "<SearchDocument>" & boolDocumentContent.ToString & "</SearchDocument>" & _
                             "<SearchFolderName>" & boolFolderName.ToString & "</SearchFolderName>" & _
@@ -1075,8 +1078,7 @@ Public Class PlacerEngine
     ''' setters take values again.
     ''' </summary>
     Private Sub PlaceProcessed()
-        intUnproccessed -= 1
-        If intUnproccessed = 0 Then
+        If Interlocked.Decrement(intUnproccessed) = 0 Then
             Dim rCompleted As New Result(0, Result.ResultType.Completed)
             rCompleted.Message = "Search is complete."
             boolCompleted = True
@@ -2063,7 +2065,7 @@ ContinueLine:
                     intLoc = strContent.IndexOf("<Location>")
                 Loop
                 isResult.Position = intLoc
-                Do While (isResult.Position < (isResult.Length - 1))
+                Do While (isResult.Position < isResult.Length)
                     If (isResult.Length - isResult.Position) < bytContent.Length Then
                         Array.Resize(bytContent, CInt(isResult.Length - isResult.Position))
                     End If
