@@ -779,8 +779,8 @@ Public Class PlacerEngine
         If xCT.ContainerExists(strSFolder) Then
             For Each strSession As String In xCT.GetContainers(strSFolder)
                 Dim np As New XmlDocument
-                Dim bsState As BackupState
-                Dim SearchState As SessionState
+                Dim bsState As BackupState = BackupState.None
+                Dim SearchState As SessionState = SessionState.Found
                 Try
                     ' Failures reading either file are swallowed; the folder is then judged on
                     ' whatever was parsed.
@@ -789,7 +789,7 @@ Public Class PlacerEngine
                         np.Load(ret(0))
                         bsState = CType([Enum].Parse(GetType(BackupState), np.SelectSingleNode("Search/Settings/Backup").InnerText), BackupState)
                         Dim reu() As String = xCT.GetContents(strSession, "*" & strResultExt, False)
-                        If ret.Length <> 0 Then
+                        If reu.Length <> 0 Then
                             np.Load(reu(0))
                             SearchState = CType([Enum].Parse(GetType(SessionState), np.SelectSingleNode("Search/Action").InnerText), SessionState)
                         End If
@@ -1201,6 +1201,7 @@ Public Class PlacerEngine
                 If rFolderNames.Found > 0 Or rFolderNames.Errors > 0 Then
                     rReturn.Id = rFolderNames.Id
                     rReturn.Found += rFolderNames.Found
+                    rReturn.Errors += rFolderNames.Errors
                 End If
             End If
             ' diPlace is built after the subfolder renames above, so the listing below sees the
@@ -1211,6 +1212,7 @@ Public Class PlacerEngine
                 If rDocumentNames.Found > 0 Or rDocumentNames.Errors > 0 Then
                     rReturn.Id = rDocumentNames.Id
                     rReturn.Found += rDocumentNames.Found
+                    rReturn.Errors += rDocumentNames.Errors
                 End If
             End If
             If Recurse Then
@@ -1258,6 +1260,8 @@ Public Class PlacerEngine
                                             diPlace = diPlace.Parent
                                             Exit For
                                         End If
+                                        ' The backup folder is passed over for the sibling after it.
+                                        intBrowse += 1
                                     End If
                                     blnLoop = True
                                     If strPosition = "" Then
@@ -1888,7 +1892,7 @@ Public Class PlacerEngine
             Do While intContentStart = -1
                 ' If the position did not advance, the end of the file was reached without finding
                 ' the page's first Id, and Nothing is returned.
-                If dtPrevious = FS.Position Then Return Nothing
+                If dtPrevious = FS.Position Then FS.Close() : Return Nothing
                 dtPrevious = FS.Position
                 Dim srFind As New StreamReader(FS, Encoding.Default)
                 With srFind
@@ -2171,9 +2175,12 @@ ContinueLine:
                     strOriginalBackupLocation = strOriginalLocation
                 End If
                 ' A new session is opened for the undo, so its results are logged separately. This
-                ' also replaces strSessionId.
-                strSessionId = Timestamp()
-                CreateResults(True)
+                ' also replaces strSessionId. It is opened once, for the first place log, because
+                ' CreateResults starts every place's log afresh.
+                If strContainer = strContainers(0) Then
+                    strSessionId = Timestamp()
+                    CreateResults(True)
+                End If
                 Dim rReturn As New Result
                 rReturn.OriginalPath = strOriginalLocation
                 rReturn.CurrentPath = strLocation
