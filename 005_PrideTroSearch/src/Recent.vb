@@ -99,6 +99,7 @@ Public Class Recent
    End Sub
 
    Public Sub Remove(ByVal DocumentAddress As String)
+      If Me.lstrRecent Is Nothing = True Then Exit Sub
       me.lstrRecent.Remove(DocumentAddress)
    End Sub
 End Class
