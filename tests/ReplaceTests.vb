@@ -51,6 +51,18 @@ Public Class ReplaceTests
     End Sub
 
     <Fact>
+    Public Sub ReplaceWritesADocumentBackInTheEncodingItWasReadIn()
+        Dim strDoc As String = fx.Folder & "\u.txt"
+        File.WriteAllText(strDoc, "apple €", Text.Encoding.Unicode)
+        fx.Open(strDoc)
+        fx.se.ReplaceWithText = "pear"
+
+        fx.Run("apple", SearchAction.Change)
+
+        Assert.Equal(Text.Encoding.Unicode.GetPreamble.Concat(Text.Encoding.Unicode.GetBytes("pear €")), File.ReadAllBytes(strDoc))
+    End Sub
+
+    <Fact>
     Public Sub UndoPutsBackEveryContentAndName()
         fx.Open(MakePlace("apple_place"))
         Replace()

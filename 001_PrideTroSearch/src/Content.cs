@@ -48,8 +48,8 @@ namespace PrideTro.Search
 			FileStream fs = new FileStream(Path, FileMode.Open, FileAccess.Read, FileShare.Read);
 			try
 			{
-				// Encoding.Default is the system ANSI code page, and the writer uses the same one
-				// so unchanged text keeps its bytes.
+				// Encoding.Default is the system ANSI code page unless the document starts with a
+				// byte order mark; the writer uses the encoding read, so unchanged text keeps its bytes.
 				StreamReader sr = new StreamReader(fs, Encoding.Default);
 				elements.Add(sr.ReadToEnd());
 				sr.Close();
@@ -68,8 +68,13 @@ namespace PrideTro.Search
 
 		public void ReplaceContent(string Path, Regex Re, string[] Content, int[] MatchCounts, string Replacement)
 		{
+			// The encoding is read as GetContent read it, before FileMode.Create empties the file.
+			StreamReader sr = new StreamReader(Path, Encoding.Default, true);
+			sr.Peek();
+			Encoding enc = sr.CurrentEncoding;
+			sr.Close();
 			Stream fs = new FileStream(Path, FileMode.Create, FileAccess.Write);
-			StreamWriter sw = new StreamWriter(fs, Encoding.Default);
+			StreamWriter sw = new StreamWriter(fs, enc);
 			// The replacement is computed before writing, but FileMode.Create has already emptied
 			// the file, so a failure here leaves it blank.
 			string fin = Re.Replace(Content[0], Replacement);
