@@ -34,17 +34,17 @@ Public Class WordTests
     Public Sub FindsAndReplacesInsideADocxAndUndoesIt()
         Dim strUntouched As String = "<w:p><w:r><w:rPr><w:i/></w:rPr><w:t>nothing here</w:t></w:r></w:p>"
         Dim strDoc As String = WriteDocx("p\letter.docx",
-            "<w:p><w:r><w:t>An ap</w:t></w:r><w:r><w:rPr><w:b/></w:rPr><w:t>ple &amp; more</w:t></w:r></w:p>" & strUntouched)
+            "<w:p><w:r><w:t>An ap</w:t></w:r><w:r><w:rPr><w:b/></w:rPr><w:t>ple &amp; möre</w:t></w:r></w:p>" & strUntouched)
         Dim bytOriginal As Byte() = File.ReadAllBytes(strDoc)
         fx.Open(fx.Folder & "\p")
         fx.se.IsUndoEnabled = True
-        fx.se.ReplaceWithText = "pear"
+        fx.se.ReplaceWithText = "pêar"
 
         Dim lst As List(Of Result) = fx.Run("apple", SearchAction.Change)
 
         Assert.Equal("1 matches inside.", Fixture.OfType(lst, Result.ResultType.Content).Single.Message)
         Dim strXml As String = ReadDocx(strDoc)
-        Assert.Contains("An pear &amp; more", strXml)
+        Assert.Contains("An pêar &amp; möre", strXml)
         Assert.Contains(strUntouched, strXml)
         fx.WaitForNextSecond()
         fx.se.Undo()

@@ -88,9 +88,9 @@ namespace PrideTro.Search
         ZipPackage packageFile = (ZipPackage)Package.Open(fileStream);
         PackagePart documentPart = packageFile.GetPart(uriDocument);
         Stream stream = documentPart.GetStream(FileMode.Open, FileAccess.Read);
-        // The part is read with the system default encoding; ReplaceContent writes back with the
-        // same encoding.
-        StreamReader streamReader = new StreamReader(stream, Encoding.Default);
+        // The part is read as UTF-8, the encoding of WordprocessingML parts; ReplaceContent writes
+        // back with the same encoding.
+        StreamReader streamReader = new StreamReader(stream, Encoding.UTF8);
         strGet = streamReader.ReadToEnd();
         streamReader.Close();
         stream.Close();
@@ -234,7 +234,7 @@ namespace PrideTro.Search
         // Opening with FileMode.Create replaces the document part's content rather than appending
         // to it.
         Stream stream = documentPart.GetStream(FileMode.Create, FileAccess.Write);
-        TextWriter streamWriter = new StreamWriter(stream, Encoding.Default);
+        TextWriter streamWriter = new StreamWriter(stream, new UTF8Encoding(false));
         string strTemplate = Content[0];
         for (int i = 1; i < Content.Length; i++)
         {
