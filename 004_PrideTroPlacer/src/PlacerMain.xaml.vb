@@ -117,7 +117,8 @@ Partial Public Class PlacerMain
             For Each res As Search.Result In lst
                 ShowItem(res)
             Next
-            intQueueResultPage = -1
+            ' A page asked for while this one was loading stays queued.
+            If intQueueResultPage = PageNumber Then intQueueResultPage = -1
             boolResultPageDone = True
         Else
             boolResultPageDone = True

@@ -111,7 +111,8 @@ Partial Public Class PlacerSettings : Inherits Window
     se.SearchInFolderName = cbFolderName.IsChecked.GetValueOrDefault(False)
     se.SearchInDocumentName = cbName.IsChecked.GetValueOrDefault(False)
     se.SearchInDocument = cbInside.IsChecked.GetValueOrDefault(False)
-    se.SizeLimitMB = CInt(txtSizeLimit.Text)
+    ' A size that is not a number keeps the limit the engine has.
+    If IsNumeric(txtSizeLimit.Text) Then se.SizeLimitMB = CInt(txtSizeLimit.Text)
     se.DocumentTypes = comboTypes.Text
     '
     Dim boolIsUndo As Boolean = cbEnableUndo.IsChecked.GetValueOrDefault(False)

@@ -431,11 +431,12 @@ Public Class ShellContextMenu
                 Dim cch As Integer = 0
                 Dim pdwAttributes As Integer = 0
                 Dim mfilePath As String = Address
-                ' Only an address with two or more backslashes is cut to its parent, so
-                ' "C:\a\b.txt" parses "C:\a". With one backslash, as in "C:\b.txt", the address
-                ' itself is parsed and its children are enumerated.
+                ' The address is cut to its parent, so "C:\a\b.txt" parses "C:\a". With one
+                ' backslash, as in "C:\b.txt", the drive root "C:\" is parsed.
                 If mfilePath.IndexOf("\") <> mfilePath.LastIndexOf("\") Then
                     mfilePath = GetParentFolder(mfilePath)
+                Else
+                    mfilePath = mfilePath.Substring(0, mfilePath.IndexOf("\") + 1)
                 End If
                 ' IShellFolder members lack PreserveSig, so a failing HRESULT arrives as a
                 ' COMException. A path that can't be parsed ends here with no message.
@@ -656,7 +657,7 @@ Public Class ShellContextMenu
         Else
             verb = GCS.HELPTEXTA
         End If
-        iContextMenu.GetCommandString(idcmd, verb, 0, helpstring, MAX_PATH)
+        iContextMenu.GetCommandString(idcmd, verb, 0, helpstring, helpstring.Length)
 
         Dim i As Integer = 0
         While i < helpstring.Length AndAlso helpstring(i) <> 0

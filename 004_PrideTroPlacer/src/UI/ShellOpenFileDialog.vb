@@ -265,7 +265,7 @@ Namespace UI
 
         Private boolOpen As Boolean
         Private boolSel As Boolean = False
-        Private Function HookProc(ByVal hWnd As IntPtr, ByVal msg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As IntPtr
+        Private Function HookProc(ByVal hWnd As IntPtr, ByVal msg As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As IntPtr
             ' The hook receives the handle of a child dialog. The CDM_ messages must be sent to
             ' its parent, which is the dialog window itself.
             Dim Parent As IntPtr = NativeMethods.GetParent(hWnd)
@@ -286,7 +286,7 @@ Namespace UI
             End If
 
             If msg = OpenFileNameEvents.WM_NOTIFY Then
-                Dim ptr As New IntPtr(lParam)
+                Dim ptr As IntPtr = lParam
 
                 Dim NotifyHeader As New NMHDR()
 
@@ -365,13 +365,13 @@ Namespace UI
             Return IntPtr.Zero
         End Function
 
-        Private Delegate Function HookProcDelegate(ByVal hWnd As IntPtr, ByVal msg As Integer, ByVal wparam As Integer, ByVal lparam As Integer) As IntPtr
+        Private Delegate Function HookProcDelegate(ByVal hWnd As IntPtr, ByVal msg As Integer, ByVal wparam As IntPtr, ByVal lparam As IntPtr) As IntPtr
 #End Region
 
         <StructLayout(LayoutKind.Sequential)>
         Private Structure NMHDR
-            Public HwndFrom As Integer
-            Public IdFrom As Integer
+            Public HwndFrom As IntPtr
+            Public IdFrom As IntPtr
             Public Code As Integer
         End Structure
 
