@@ -28,7 +28,7 @@ Public Class InstallerTests
                 Assert.Equal("Search using Placer", k.GetValue(""))
             End Using
             Using k As RegistryKey = Registry.ClassesRoot.OpenSubKey(strKey & "\command")
-                Assert.Equal(GetType(ShortcutsInstaller).Assembly.Location & " ""%1""", k.GetValue(""))
+                Assert.Equal("""" & GetType(ShortcutsInstaller).Assembly.Location & """ ""%1""", k.GetValue(""))
             End Using
         Next
 

@@ -39,6 +39,8 @@ Partial Public Class About
     Private Sub About_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
         ' An undetermined IsChecked is saved as False.
         My.Settings.ShowHelp = chbShowHelp.IsChecked.GetValueOrDefault(False)
+        ' The init timer ticks until the engine is there; a closed window stops it.
+        If tInit IsNot Nothing Then tInit.Stop()
     End Sub
 
     Private Sub About_KeyDown(ByVal sender As Object, ByVal e As Input.KeyEventArgs) Handles Me.KeyDown

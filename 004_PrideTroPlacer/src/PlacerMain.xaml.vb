@@ -82,7 +82,8 @@ Partial Public Class PlacerMain
     Private Sub tResult_Tick(ByVal sender As Object, ByVal e As System.EventArgs)
         ' Removes one path per tick, which lets the oldest throttled place update its summary
         ' again.
-        If lstrPaused.Count <> 0 Then lstrPaused.RemoveAt(0)
+        ' lstrPaused is changed on the UI thread only, where GetResultWorker reads and adds to it.
+        Dispatcher.BeginInvoke(New Action(Sub() If lstrPaused.Count <> 0 Then lstrPaused.RemoveAt(0)))
         ' Slows the refresh by 10 ms per tick up to 1 s. For example, 300 ms reaches 1000 ms after
         ' 70 ticks.
         If tResult.Interval < 1000 Then tResult.Interval += 10
@@ -239,6 +240,7 @@ Partial Public Class PlacerMain
                     Exit For
                 End If
             Next intIndex
+            If intIndex = lvPlaces.Items.Count Then p = New UI.PlaceListItem
             ' Throttle: a place's summary is rewritten at most once until tResult_Tick removes its
             ' path again. Start and error notices always pass.
             If lstrPaused.IndexOf(res.OriginalPath) = -1 Or res.Type = Result.ResultType.Started Or res.Type = Result.ResultType.PlaceNotFound Or res.Type = Result.ResultType.NoPermission Then
@@ -294,6 +296,7 @@ Partial Public Class PlacerMain
             Dim childSP As StackPanel = GetSummaryContainer(dpo)
             If Not childSP Is Nothing Then
                 sp = childSP
+                If sp.Name = "pnlPlaceSummary" Then Return sp
             End If
         Next
         Return sp
@@ -1212,7 +1215,7 @@ Partial Public Class PlacerMain
         Dim i As Integer = tb.SelectionStart
         tb.Text = tb.Text.Substring(0, i) & tb.Text.Substring(i + tb.SelectionLength)
         tb.Text = tb.Text.Insert(i, WindowHelper.WindowsBreak)
-        i += 1
+        i += WindowHelper.WindowsBreak.Length
         tb.SelectionStart = CInt(i)
     End Sub
 
@@ -1232,7 +1235,7 @@ Partial Public Class PlacerMain
         Dim hasInput As Boolean
         If Not SearchTextBox Is Nothing Then
             Dim tb As TextBox = SearchTextBox
-            hasInput = tb.Text.Length > 0 And Not se.Content.Equals(GetContent)
+            hasInput = tb.Text.Length > 0 And Not se.Content.SequenceEqual(GetContent)
             If hasInput Then
                 se.IsSaved = False
             End If

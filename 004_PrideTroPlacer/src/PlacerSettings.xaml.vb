@@ -61,7 +61,7 @@ Partial Public Class PlacerSettings : Inherits Window
       Me.Close()
     ElseIf e.Key = System.Windows.Input.Key.Enter Then
       ' Escape closes without saving; Enter saves first.
-      Me.SaveValues()
+      If se.IsBusy = False Then Me.SaveValues()
       Me.Close()
     End If
   End Sub

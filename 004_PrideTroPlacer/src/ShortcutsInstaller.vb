@@ -182,12 +182,12 @@ Public Class ShortcutsInstaller
 					"Search using Placer", "REG_SZ")
 				shell.RegWrite( _
 					"HKCR\*\Shell\Search using Placer\command\", _
-					ShortcutTarget & " ""%1""", "REG_SZ")
+					"""" & ShortcutTarget & """ ""%1""", "REG_SZ")
 				shell.RegWrite("HKCR\Folder\Shell\Search using Placer\", _
 					"Search using Placer", "REG_SZ")
 				shell.RegWrite( _
 					"HKCR\Folder\Shell\Search using Placer\command\", _
-					ShortcutTarget & " ""%1""", "REG_SZ")
+					"""" & ShortcutTarget & """ ""%1""", "REG_SZ")
 			Catch ex As Exception
 			End Try
 		End If

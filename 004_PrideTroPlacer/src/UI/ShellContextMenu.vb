@@ -21,6 +21,7 @@ Public Class ShellContextMenu
     Declare Auto Function DeleteObject Lib "gdi32" (ByVal hObject As IntPtr) As Integer
 
     Declare Function CreatePopupMenu Lib "user32.dll" Alias "CreatePopupMenu" () As IntPtr
+    Declare Function DestroyMenu Lib "user32.dll" (ByVal hMenu As IntPtr) As Boolean
     Declare Function TrackPopupMenu Lib "user32.dll" (ByVal hMenu As IntPtr, ByVal wFlags As Integer, ByVal x As Integer, ByVal y As Integer, ByVal nReserved As Integer, ByVal hwnd As IntPtr, ByRef lprc As TPMPARAMS) As Integer
 
 #End Region
@@ -275,9 +276,9 @@ Public Class ShellContextMenu
         <FieldOffset(0)> _
         Public LongValue As IntPtr
         <FieldOffset(0)> _
-        Public LoWord As UInteger
+        Public LoWord As UShort
         <FieldOffset(2)> _
-        Public HiWord As UInteger
+        Public HiWord As UShort
     End Structure
     Private Shared m_DWord As DWord
 
@@ -554,6 +555,8 @@ Public Class ShellContextMenu
                 ' Retrieve context menu handler interfaces
                 Marshal.QueryInterface(iContextMenuPtr, IID_IContextMenu2, iContextMenuPtr2)
                 Marshal.QueryInterface(iContextMenuPtr, IID_IContextMenu3, iContextMenuPtr3)
+                ' The previous menu's handler interfaces are not kept for this one.
+                cmIContextMenu2 = Nothing : cmIContextMenu3 = Nothing
                 Try
                     ' A handler without IContextMenu2 or IContextMenu3 leaves that pointer zero,
                     ' and GetTypedObjectForIUnknown then throws. The exception is swallowed so the
@@ -562,6 +565,10 @@ Public Class ShellContextMenu
                     cmIContextMenu3 = Marshal.GetTypedObjectForIUnknown(iContextMenuPtr3, GetType(IContextMenu3))
                 Catch exMsg As Exception
                 End Try
+                ' The typed objects hold their own references, so the raw pointers are released.
+                Marshal.Release(iContextMenuPtr)
+                If iContextMenuPtr2 <> IntPtr.Zero Then Marshal.Release(iContextMenuPtr2)
+                If iContextMenuPtr3 <> IntPtr.Zero Then Marshal.Release(iContextMenuPtr3)
 
                 If iContextMenu IsNot Nothing Then
                     Dim hPopupMenu As New IntPtr
@@ -579,12 +586,14 @@ Public Class ShellContextMenu
                     ' Zero means the menu was dismissed without a choice, so nothing runs, but the
                     ' menu interface is still released below.
                     If iCommand <> 0 Then
-                        ' Ids 19 and 18 are kept from the shell and go to the list's own rename
-                        ' and delete handling. Any other nonzero id is passed to InvokeCommand.
-                        If iCommand = 19 Then
+                        ' The handler's rename and delete entries, told by their verbs, go to the
+                        ' list's own rename and delete handling. Any other nonzero id is passed to
+                        ' InvokeCommand.
+                        Dim strVerb As String = GetCommandString(iContextMenu, CUInt(iCommand - 1), True)
+                        If strVerb = "rename" Then
                             Call ListHelper.RenameSelected(Parent, lv)
                         Else
-                            If iCommand = 18 Then
+                            If strVerb = "delete" Then
                                 Call ListHelper.DeleteSelected(Parent, lv, ContainerType)
                             Else
                                 Dim Invoke As CMINVOKECOMMANDINFO = New CMINVOKECOMMANDINFO()
@@ -608,6 +617,7 @@ Public Class ShellContextMenu
                         End If
                     End If
 
+                    DestroyMenu(hPopupMenu)
                     ' This releases the menu on the normal path. The Catch below releases it when
                     ' an exception comes first.
                     Marshal.ReleaseComObject(iContextMenu) : iContextMenu = Nothing
