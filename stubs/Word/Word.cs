@@ -1,7 +1,8 @@
-// Stand-in for Word, for the Word plug-in (002) on machines without Word. It holds only what the
-// plug-in calls: open a document, tell its format, save it in another format and close it. In
-// this stand-in the old document format is plain text, one paragraph a line; the package format
-// is a minimal WordprocessingML package whose word/document.xml holds one paragraph per line.
+// Stand-in for Word, for the Word plug-in (PrideTroSearch.WordContent) on machines without Word.
+// It holds only what the plug-in calls: open a document, tell its format, save it in another
+// format and close it. In this stand-in the old document format is plain text, one paragraph a
+// line; the package format is a minimal WordprocessingML package whose word/document.xml holds
+// one paragraph per line.
 using System;
 using System.Collections.Generic;
 using System.IO;
