@@ -10,8 +10,8 @@ Public Class PlacerEngine
     Private strSearchId As String
     Private strProductName As String = "Placer"
     Private strProductVersion As String = "2.6.0.1"
-    Private dtDateVersion As String = New Date(2009, 11, 10)
-    Private strOName As String = "PrideTro"
+    Private dtDateVersion As Date = New Date(2009, 11, 10)
+    Private strOrganizationName As String = "PrideTro"
     Private strProductUrl As String = "http://www.pridetro.example/products/placer"
     Private strSearchExt As String = ".rf" 'Renamefiles file extension.
     Private strResultExt As String = ".xml" 'Result file extension.
@@ -22,7 +22,7 @@ Public Class PlacerEngine
     Private strExcludedTypes As String
     Private boolDefaultFilterExists As Boolean = False
 
-    Private bc As New Address
+    Private adrHelper As New Address
     Private strSelectedAddress As String
 
     Private strSessionId As String
@@ -32,7 +32,7 @@ Public Class PlacerEngine
     Private lstrContent As List(Of String)
     Private strReplaceWith As String
 
-    Private intUnproccessed As Integer
+    Private intUnprocessed As Integer
 
     Private reGlobal As Regex
     Private strSearchAddress As String
@@ -131,14 +131,14 @@ Public Class PlacerEngine
 
     Public Property OrganizationName() As String
         Get
-            Return strOName
+            Return strOrganizationName
         End Get
         Set(ByVal Value As String)
             ' A setter takes a value only while no search runs (boolStop True); during a search
             ' the assignment is silently dropped. An accepted change marks the search unsaved and
             ' raises Changed. The setters below follow the same rule.
             If boolStop = True Then
-                strOName = Value
+                strOrganizationName = Value
                 boolSaved = False
                 OnChanged(New Result(-1, Result.ResultType.Changed))
             End If
@@ -289,10 +289,8 @@ Public Class PlacerEngine
         End Get
         Set(ByVal Value As Boolean)
             If boolStop = True Then
-                If boolStop = True Then
-                    boolSaved = Value
-                    OnChanged(New Result(-1, Result.ResultType.Changed))
-                End If
+                boolSaved = Value
+                OnChanged(New Result(-1, Result.ResultType.Changed))
             End If
         End Set
     End Property
@@ -465,7 +463,7 @@ Public Class PlacerEngine
 
     Public ReadOnly Property Title() As String
         Get
-            Return bc.GetName(strSearchAddress, False).Trim
+            Return adrHelper.GetName(strSearchAddress, False).Trim
         End Get
     End Property
 
@@ -477,8 +475,8 @@ Public Class PlacerEngine
         ' Plugins are loaded first; their result gates every later search.
         boolDefaultFilterExists = GetFilters()
 
-        strTypes = New String(strDefaultTypes)
-        strExcludedTypes = New String(strDefaultExcludedTypes)
+        strTypes = strDefaultTypes
+        strExcludedTypes = strDefaultExcludedTypes
 
         plPlaces = New Places
         lstrContent = New List(Of String)
@@ -489,7 +487,7 @@ Public Class PlacerEngine
         dtBackup.Columns.Add(New DataColumn("BackupPath", GetType(String)))
         ' Every result log links this stylesheet, Result.xsl in the base address, as a file URL
         ' with forward slashes.
-        strXslUrl = "file:///" & bc.BaseAddress.Replace("\", "/") & "/Result.xsl"
+        strXslUrl = "file:///" & adrHelper.BaseAddress.Replace("\", "/") & "/Result.xsl"
         strXsl = "<?xml-stylesheet type=""text/xsl"" href=""" & strXslUrl & """?>"
     End Sub
 
@@ -551,9 +549,8 @@ Public Class PlacerEngine
         lstrContent.Clear()
         strReplaceWith = ""
         dSizeMaxMb = 2 'Default.
-        strTypes = New String(strDefaultTypes)
-        strExcludedTypes = New String(strDefaultExcludedTypes)
-        strContentType = "Text"
+        strTypes = strDefaultTypes
+        strExcludedTypes = strDefaultExcludedTypes
         boolProtect = True
         boolEnableUndo = False
         baBackup = BackupState.Save
@@ -561,8 +558,6 @@ Public Class PlacerEngine
         boolDocumentName = True
         boolDocumentContent = True
         boolMatchCase = False
-        stCurrent = SearchTechnique.Normal
-        strOpenAction = "Do nothing"
         strSearchAddress = "" 'No default search document.
         strSessionAddress = ""
         plPlaces.Clear()
@@ -651,7 +646,7 @@ Public Class PlacerEngine
         Return (strText = BeginsWith)
     End Function
 
-    Private Sub AddPath(ByVal Path As String, ByVal Recurse As Boolean, ByVal ResultDocument As String, ByVal ResultMessage As String, ByVal ItemCount As String, ByVal ContainerType As Container)
+    Private Sub AddPath(ByVal Path As String, ByVal Recurse As Boolean, ByVal ResultDocument As String, ByVal ResultMessage As String, ByVal ItemCount As Long, ByVal ContainerType As Container)
         ' Blank or missing paths are ignored, and a path equal to the OriginalAddress of a listed
         ' place is not added again.
         If Path Is Nothing Then Exit Sub
@@ -670,7 +665,7 @@ Public Class PlacerEngine
         pPlace = New Place(Path, Recurse, ContainerType)
         pPlace.ResultAddress = ResultDocument
         pPlace.ResultMessage = ResultMessage
-        pPlace.ResultCount = CLng(ItemCount)
+        pPlace.ResultCount = ItemCount
         plPlaces.Add(pPlace)
     End Sub
 
@@ -710,7 +705,7 @@ Public Class PlacerEngine
                 ' The id names this search's folder under the sessions folder, so an id that is not
                 ' a plain folder name is not taken, and the new id Clear made stays.
                 Dim strId As String = xDoc.SelectSingleNode("Search").Attributes("id").Value
-                If strId = bc.GetName(strId, True) And strId.Trim("."c) <> "" Then strSearchId = strId
+                If strId = adrHelper.GetName(strId, True) And strId.Trim("."c) <> "" Then strSearchId = strId
                 strFindText = xDoc.SelectSingleNode("Search/Patterns/Find").InnerText
                 strReplacementText = xDoc.SelectSingleNode("Search/Patterns/Replace").InnerText
                 lstrContent.Add(strFindText)
@@ -778,20 +773,20 @@ Public Class PlacerEngine
         Dim strSessions As New List(Of String)
         If xCT.ContainerExists(strSFolder) Then
             For Each strSession As String In xCT.GetContainers(strSFolder)
-                Dim np As New XmlDocument
+                Dim xdSession As New XmlDocument
                 Dim bsState As BackupState = BackupState.None
                 Dim SearchState As SessionState = SessionState.Found
                 Try
                     ' Failures reading either file are swallowed; the folder is then judged on
                     ' whatever was parsed.
-                    Dim ret() As String = xCT.GetContents(strSession, "*" & strSearchExt, False)
-                    If ret.Length <> 0 Then
-                        np.Load(ret(0))
-                        bsState = CType([Enum].Parse(GetType(BackupState), np.SelectSingleNode("Search/Settings/Backup").InnerText), BackupState)
-                        Dim reu() As String = xCT.GetContents(strSession, "*" & strResultExt, False)
-                        If reu.Length <> 0 Then
-                            np.Load(reu(0))
-                            SearchState = CType([Enum].Parse(GetType(SessionState), np.SelectSingleNode("Search/Action").InnerText), SessionState)
+                    Dim astrSearches() As String = xCT.GetContents(strSession, "*" & strSearchExt, False)
+                    If astrSearches.Length <> 0 Then
+                        xdSession.Load(astrSearches(0))
+                        bsState = CType([Enum].Parse(GetType(BackupState), xdSession.SelectSingleNode("Search/Settings/Backup").InnerText), BackupState)
+                        Dim astrLogs() As String = xCT.GetContents(strSession, "*" & strResultExt, False)
+                        If astrLogs.Length <> 0 Then
+                            xdSession.Load(astrLogs(0))
+                            SearchState = CType([Enum].Parse(GetType(SessionState), xdSession.SelectSingleNode("Search/Action").InnerText), SessionState)
                         End If
                     End If
                 Catch exError As Exception
@@ -799,7 +794,7 @@ Public Class PlacerEngine
                 If bsState = BackupState.Restore And SearchState = SessionState.Changed Then
                     strSessions.Add(strSession)
                 Else
-                    If strSessionId <> bc.GetName(strSession, False) Then
+                    If strSessionId <> adrHelper.GetName(strSession, False) Then
                         Dim xContainerType As Container = GetContainerType("Windows")
                         xContainerType.DeleteFolder(strSession, 1)
                     End If
@@ -1045,12 +1040,12 @@ Public Class PlacerEngine
 
     ''' <summary>
     ''' One thread per place, all sharing the same expression. Events raised during the search come
-    ''' from these threads, not from the caller's. intUnproccessed counts the places still running.
+    ''' from these threads, not from the caller's. intUnprocessed counts the places still running.
     ''' </summary>
     Private Sub StartThreads(ByVal Re As Regex, ByVal Action As SearchAction)
         ' While boolStop is False the property setters ignore new values.
         boolStop = False
-        intUnproccessed = plPlaces.Count
+        intUnprocessed = plPlaces.Count
         Dim thThreads As New List(Of Thread)
         Dim intLoop As Integer
         Dim stpThread As StartParameter
@@ -1078,7 +1073,7 @@ Public Class PlacerEngine
     ''' setters take values again.
     ''' </summary>
     Private Sub PlaceProcessed()
-        If Interlocked.Decrement(intUnproccessed) = 0 Then
+        If Interlocked.Decrement(intUnprocessed) = 0 Then
             Dim rCompleted As New Result(0, Result.ResultType.Completed)
             rCompleted.Message = "Search is complete."
             boolCompleted = True
@@ -1110,8 +1105,8 @@ Public Class PlacerEngine
         For Each strFolder In arFolders
             If boolFolderName = True And strContentType = "Text" Then
                 ' The backup folder is skipped, so its name is never matched or renamed.
-                If bc.GetName(strFolder, True) <> strProductName & " Backup" Then
-                    rFolder = ProcessName(Re, CInt(rReturn.Id), OriginalPath, CurrentPath, bc.TrimSlash(Position & "\" & bc.GetName(strFolder, True)), Action, Result.ResultType.FolderName, ContainerType)
+                If adrHelper.GetName(strFolder, True) <> strProductName & " Backup" Then
+                    rFolder = ProcessName(Re, CInt(rReturn.Id), OriginalPath, CurrentPath, adrHelper.TrimSlash(Position & "\" & adrHelper.GetName(strFolder, True)), Action, Result.ResultType.FolderName, ContainerType)
                     ' Only matched folders are counted and logged; the returned Id carries the
                     ' numbering on.
                     If rFolder.Found = 1 Then
@@ -1228,7 +1223,7 @@ Public Class PlacerEngine
                     Do While (blnIsBackup And (intContainer < intFolders))
                         ' Folder order comes from a fresh GetDirectories call each time. The
                         ' sibling step below relies on the same order being returned again.
-                        blnIsBackup = (bc.GetName(diPlace.GetDirectories.GetValue(intContainer).Name, True) = strProductName & " Backup")
+                        blnIsBackup = (adrHelper.GetName(diPlace.GetDirectories.GetValue(intContainer).Name, True) = strProductName & " Backup")
                         If blnIsBackup Then
                             intContainer += 1
                         Else
@@ -1254,7 +1249,7 @@ Public Class PlacerEngine
                         For intBrowse = 0 To DirectoryBrowser.Length - 1
                             If DirectoryBrowser(intBrowse).Name = diPlace.Name Then
                                 If intBrowse < DirectoryBrowser.Length - 1 Then
-                                    blnIsBackup = (bc.GetName(DirectoryBrowser(intBrowse + 1).Name, True) = strProductName & " Backup")
+                                    blnIsBackup = (adrHelper.GetName(DirectoryBrowser(intBrowse + 1).Name, True) = strProductName & " Backup")
                                     If blnIsBackup Then
                                         If intBrowse + 1 = DirectoryBrowser.Length - 1 Then
                                             diPlace = diPlace.Parent
@@ -1305,9 +1300,9 @@ Public Class PlacerEngine
         rReturn.Position = Position
         rReturn.OriginalPosition = Position
         Dim intMatches As Integer
-        Dim strFullName As String = bc.RightTrimSlash(CurrentPath & "\" & Position)
+        Dim strFullName As String = adrHelper.RightTrimSlash(CurrentPath & "\" & Position)
         Dim mcMatches As MatchCollection
-        Dim strContent As String = bc.GetName(strFullName, CBool(Type = Result.ResultType.FolderName))
+        Dim strContent As String = adrHelper.GetName(strFullName, Type = Result.ResultType.FolderName)
         intMatches = 0
         mcMatches = Nothing
         Try
@@ -1388,7 +1383,7 @@ Public Class PlacerEngine
         rReturn.CurrentPath = CurrentPath
         rReturn.OriginalPosition = Position 'Original folder substracted.
         rReturn.Position = Position
-        Dim strFullName As String = bc.RightTrimSlash(CurrentPath & "\" & Position)
+        Dim strFullName As String = adrHelper.RightTrimSlash(CurrentPath & "\" & Position)
         Dim ct As Content = ContainerType.GetContentType(ContainerType.GetExtension(strFullName))
         Dim fiFile As New FileInfo(strFullName)
         Try
@@ -1558,14 +1553,14 @@ Public Class PlacerEngine
     ''' Backups go to &lt;BackupFolder&gt;\&lt;search id&gt;\&lt;session id&gt;\&lt;Id + 1&gt;.brf,
     ''' overwriting any file of that name. Nothing happens when backups are off.
     ''' </summary>
-    Private Sub SaveBackup(ByVal Id As String, ByVal Path As String, ByVal BackupFolder As String, ByVal ContainerType As Container)
+    Private Sub SaveBackup(ByVal Id As Integer, ByVal Path As String, ByVal BackupFolder As String, ByVal ContainerType As Container)
         If baBackup = BackupState.Save Or baBackup = BackupState.Restore Then
             If ContainerType.ContainerExists(BackupFolder & "\" & strSearchId & "\" & strSessionId) = False Then
                 ContainerType.CreateContainer(BackupFolder)
                 ContainerType.CreateContainer(BackupFolder & "\" & strSearchId)
                 ContainerType.CreateContainer(BackupFolder & "\" & strSearchId & "\" & strSessionId)
             End If
-            File.Copy(Path, BackupFolder & "\" & strSearchId & "\" & strSessionId & "\" & (CDbl(Id) + 1).ToString & strBackupExt, True)
+            File.Copy(Path, BackupFolder & "\" & strSearchId & "\" & strSessionId & "\" & (Id + 1).ToString & strBackupExt, True)
         End If
     End Sub
 
@@ -1607,7 +1602,7 @@ Public Class PlacerEngine
             rReturn.Message = "Stopped."
             Return rReturn
         End If
-        Dim strFullName As String = bc.RightTrimSlash(CurrentPath & "\" & Position)
+        Dim strFullName As String = adrHelper.RightTrimSlash(CurrentPath & "\" & Position)
         Dim strExtension As String = ContainerType.GetExtension(strFullName)
         ' Backup copies are never searched or changed.
         If strExtension = strBackupExt Then Return rReturn
@@ -1674,7 +1669,7 @@ Public Class PlacerEngine
                                 Exit For
                             End If
                             If IsInTypes(fiDocument.Name, ContainerType) Then
-                                Dim rDocument As Result = ProcessDocument(Re, CInt(rReturn.Id), OriginalPath, CurrentPath, bc.TrimSlash(Position & "\" & fiDocument.Name), Action, ContainerType)
+                                Dim rDocument As Result = ProcessDocument(Re, CInt(rReturn.Id), OriginalPath, CurrentPath, adrHelper.TrimSlash(Position & "\" & fiDocument.Name), Action, ContainerType)
                                 If rDocument.Found > 0 Or rDocument.Errors > 0 Then
                                     rReturn.Id = rDocument.Id
                                     rReturn.Found += rDocument.Found
@@ -1811,20 +1806,20 @@ Public Class PlacerEngine
                         ' new address. Path starts empty, written as a self-closing tag, and the
                         ' pattern matches that tag.
                         If ChangeBase Then
-                            Dim reuLoad As New FileStream(plPlaces(intLoop).ResultAddress, FileMode.Open, FileAccess.Read, FileShare.Read)
-                            Dim sreuLoad As New StreamReader(reuLoad)
-                            Dim strContent As String = sreuLoad.ReadToEnd
-                            sreuLoad.Close()
-                            reuLoad.Close()
-                            reuLoad = New FileStream(plPlaces(intLoop).ResultAddress, FileMode.Create, FileAccess.Write, FileShare.None)
+                            Dim fsLog As New FileStream(plPlaces(intLoop).ResultAddress, FileMode.Open, FileAccess.Read, FileShare.Read)
+                            Dim srLog As New StreamReader(fsLog)
+                            Dim strContent As String = srLog.ReadToEnd
+                            srLog.Close()
+                            fsLog.Close()
+                            fsLog = New FileStream(plPlaces(intLoop).ResultAddress, FileMode.Create, FileAccess.Write, FileShare.None)
                             Dim rMatch As New Regex("<Path[>]?[^>]*>")
                             strContent = rMatch.Replace(strContent, "<Path>" & res.CurrentPath & "</Path>")
                             rMatch = New Regex("<OriginalPath[>]?[^>]*>")
                             strContent = rMatch.Replace(strContent, "<OriginalPath>" & res.OriginalPath & "</OriginalPath>")
-                            Dim writer As New StreamWriter(reuLoad)
+                            Dim writer As New StreamWriter(fsLog)
                             writer.Write(strContent)
                             writer.Close()
-                            reuLoad.Close()
+                            fsLog.Close()
                         End If
                     End If
                     OnResultSent(New Result(res))
@@ -1849,7 +1844,7 @@ Public Class PlacerEngine
             Dim bytRead As Byte() = New Byte(99) {}
             Dim chrRead As [Char]() = New [Char](99) {}
             Dim strRead As String = ""
-            Dim dtPrevious As Long
+            Dim lngPrevious As Long
             Dim intContentStart As Integer
             Dim FS As New FileStream(strAddress, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             intContentStart = -1
@@ -1871,11 +1866,11 @@ Public Class PlacerEngine
             ' 7 is the length of "</Base>", so the fragment runs from "<Base>" through its closing
             ' tag.
             xDoc.LoadXml(strRead.Substring(intHeaderEnd, intContentStart - intHeaderEnd + 7))
-            Dim strOPlace As String = xDoc.SelectSingleNode("Base/OriginalPath").InnerText
+            Dim strOriginalPlace As String = xDoc.SelectSingleNode("Base/OriginalPath").InnerText
             Dim strPath As String = xDoc.SelectSingleNode("Base/Path").InnerText
             ' An empty Path means the place was never renamed, so the original address stands for
             ' the current one.
-            If strPath = "" Then strPath = strOPlace
+            If strPath = "" Then strPath = strOriginalPlace
             Dim intResultEndIndex As Integer = -1
             Dim intNextMatch As Integer = -1
             Dim intResultStartIndex As Integer = -1
@@ -1892,14 +1887,14 @@ Public Class PlacerEngine
             Do While intContentStart = -1
                 ' If the position did not advance, the end of the file was reached without finding
                 ' the page's first Id, and Nothing is returned.
-                If dtPrevious = FS.Position Then FS.Close() : Return Nothing
-                dtPrevious = FS.Position
+                If lngPrevious = FS.Position Then FS.Close() : Return Nothing
+                lngPrevious = FS.Position
                 Dim srFind As New StreamReader(FS, Encoding.Default)
                 With srFind
                     .Read(chrRead, 0, chrRead.Length)
                 End With
                 strRead = New [String](chrRead)
-                FS.Position = dtPrevious + 100
+                FS.Position = lngPrevious + 100
                 intContentStart = strRead.IndexOf(strResultFind)
                 intContentEnd = strRead.IndexOf("</SearchResult>")
                 If intContentEnd > -1 Then
@@ -1908,7 +1903,7 @@ Public Class PlacerEngine
                     strResultFind = ""
                 End If
                 If intContentStart > -1 Then
-                    intContentStart = intContentStart + dtPrevious
+                    intContentStart = intContentStart + lngPrevious
                     If intResultStartIndex = -1 Then
                         intResultStartIndex = intContentStart
                         strResultFind = "<Result><Id>" & intEnd.ToString & "</Id>"
@@ -1959,7 +1954,7 @@ ContinueLine:
                     Dim res As New Result(CLng(xNode("Id").InnerText), CType([Enum].Parse(GetType(Result.ResultType), xNode("Type").InnerText), Result.ResultType))
                     ' Every entry takes the place's paths from the header; the log stores only
                     ' positions relative to them.
-                    res.OriginalPath = strOPlace
+                    res.OriginalPath = strOriginalPlace
                     res.CurrentPath = strPath
                     res.Found = CLng(xNode("Found").InnerText)
                     res.Errors = CInt(xNode("Errors").InnerText)
@@ -2034,7 +2029,7 @@ ContinueLine:
             If strSearchAddress = "" Then
                 SavePath = strSessionFolder & "\Result\Untitled Search Result" & strResultExt
             Else
-                SavePath = strSessionFolder & "\Result\" & bc.GetName(strSearchAddress, False) & strResultExt
+                SavePath = strSessionFolder & "\Result\" & adrHelper.GetName(strSearchAddress, False) & strResultExt
             End If
         End If
 
@@ -2087,11 +2082,10 @@ ContinueLine:
 #Region " Undo "
     Public Function Undo() As Boolean
         If IsUndoEnabled Then
-            Dim dteRecent As Date
             Dim strBackups As String() = GetBackups()
             dtBackup.Rows.Clear()
             For Each Backup As String In strBackups
-                Dim strTimestamp As String = bc.GetName(Backup, False)
+                Dim strTimestamp As String = adrHelper.GetName(Backup, False)
                 Dim dtStamp As DateTime = GetDateTimeFromStamp(strTimestamp)
                 Dim drBack As DataRow = dtBackup.NewRow
                 drBack("BackupDate") = dtStamp
@@ -2104,7 +2098,6 @@ ContinueLine:
             viewResults.Sort = "BackupDate desc"
             dtBackup = viewResults.ToTable
             ' With no undoable sessions the table is empty and Rows(0) throws.
-            dteRecent = dtBackup.Rows(0)("BackupDate")
             Return ProcessBackups(dtBackup.Rows(0)("BackupPath"), False)
         Else : Return False
         End If
@@ -2205,8 +2198,8 @@ ContinueLine:
                             strBackupLocation = strOriginalLocation
                             strTargetLocation = strLocation
                         Else
-                            strBackupLocation = bc.RightTrimSlash(strLocation & "\" & nlResults(intResults)("OriginalPosition").InnerText)
-                            strTargetLocation = bc.RightTrimSlash(strLocation & "\" & nlResults(intResults)("Position").InnerText)
+                            strBackupLocation = adrHelper.RightTrimSlash(strLocation & "\" & nlResults(intResults)("OriginalPosition").InnerText)
+                            strTargetLocation = adrHelper.RightTrimSlash(strLocation & "\" & nlResults(intResults)("Position").InnerText)
                         End If
                         If rReturn.Type = Result.ResultType.DocumentName Then
                             boolRenamedContainer = xContainerType.RenameItem(strTargetLocation, strBackupLocation, False)
@@ -2250,8 +2243,8 @@ ContinueLine:
                             strBackupLocation = strOriginalLocation
                             strTargetLocation = strLocation
                         Else
-                            strBackupLocation = bc.RightTrimSlash(strLocation & "\" & nlResults(nlResults.Count - 1 - intLoop)("OriginalPosition").InnerText)
-                            strTargetLocation = bc.RightTrimSlash(strLocation & "\" & nlResults(nlResults.Count - 1 - intLoop)("Position").InnerText)
+                            strBackupLocation = adrHelper.RightTrimSlash(strLocation & "\" & nlResults(nlResults.Count - 1 - intLoop)("OriginalPosition").InnerText)
+                            strTargetLocation = adrHelper.RightTrimSlash(strLocation & "\" & nlResults(nlResults.Count - 1 - intLoop)("Position").InnerText)
                         End If
                         If xContainerType.GetAddressType(strTargetLocation) = AddressType.Folder Then
                             xContainerType.RenameItem(strTargetLocation, strBackupLocation, True)
@@ -2287,11 +2280,11 @@ ContinueLine:
                 xContainerType.DeleteFolder(strOriginalBackupLocation & "\" & strProductName & " Backup", 0)
             Next
 
-            Dim strSearchAddress As String = GetSessionAddress(strSession)
-            Dim np As XmlDocument = New XmlDocument
-            np.Load(strSearchAddress)
-            np.SelectSingleNode("Search/Settings/Backup").InnerText = [Enum].GetName(GetType(BackupState), BackupState.Save)
-            np.Save(strSearchAddress)
+            Dim strSessionSearch As String = GetSessionAddress(strSession)
+            Dim xdSession As XmlDocument = New XmlDocument
+            xdSession.Load(strSessionSearch)
+            xdSession.SelectSingleNode("Search/Settings/Backup").InnerText = [Enum].GetName(GetType(BackupState), BackupState.Save)
+            xdSession.Save(strSessionSearch)
         End If
         Return True
     End Function
@@ -2309,7 +2302,7 @@ ContinueLine:
             Dim intScan As Integer
             For intScan = 0 To strFolder.Split("\").Length - 2
                 strResult = strFolder.Substring(strFolder.LastIndexOf("\")) & strResult
-                strFolder = bc.GetParentFolder(strFolder)
+                strFolder = adrHelper.GetParentFolder(strFolder)
                 ' The XPath literal uses single quotes unless the folder name holds an apostrophe;
                 ' then it uses double quotes.
                 If strFolder.IndexOf("'") = -1 Then
@@ -2334,8 +2327,8 @@ ContinueLine:
 #End Region
 
 #Region " Filters "
-    Private lCTPlugIns As New List(Of Content)
-    Private lCPlugIns As New List(Of Container)
+    Private lContentPlugIns As New List(Of Content)
+    Private lContainerPlugIns As New List(Of Container)
     ''' <summary>
     ''' Two passes over the same PlugIns DLLs. The first loads containers; the second loads content
     ''' types and attaches each to the container whose Description equals its Container name, so
@@ -2344,8 +2337,7 @@ ContinueLine:
     ''' </summary>
     Private Function GetFilters() As Boolean
         Dim boolReturn As Boolean
-        Dim bcFolder As New Address
-        Dim strFolder As String = bcFolder.BaseAddress & "\PlugIns"
+        Dim strFolder As String = adrHelper.BaseAddress & "\PlugIns"
         Try
             Dim di As New DirectoryInfo(strFolder)
             Dim boolDefault As Boolean = False
@@ -2356,11 +2348,11 @@ ContinueLine:
                     If intAssembly = 0 Then
                         Dim xCT As New Container
                         If xCT.Load(fi.FullName) = True Then
-                            lCPlugIns.Add(xCT)
+                            lContainerPlugIns.Add(xCT)
                         End If
                     Else
                         Dim xC As New Content(fi.FullName)
-                        For Each xCT As Container In lCPlugIns
+                        For Each xCT As Container In lContainerPlugIns
                             If xCT.Description = xC.Container Then
                                 xCT.AddContentType(xC)
                                 GoTo EndOfLoop
@@ -2368,7 +2360,7 @@ ContinueLine:
                         Next
 EndOfLoop:
                         If xC.IsLoaded = True Then
-                            lCTPlugIns.Add(xC)
+                            lContentPlugIns.Add(xC)
                             If xC.IsDefault = True Then
                                 boolDefault = True
                             End If
@@ -2389,7 +2381,7 @@ EndOfLoop:
     ''' Returns Nothing when no loaded container has that description.
     ''' </summary>
     Public Function GetContainerType(ByVal ContainerType As String) As Container
-        For Each xCT As Container In lCPlugIns
+        For Each xCT As Container In lContainerPlugIns
             If xCT.Description = ContainerType Then Return xCT
         Next
         Return Nothing

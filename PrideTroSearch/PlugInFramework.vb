@@ -10,14 +10,14 @@ Imports System.Text.RegularExpressions
 ''' used.
 ''' </summary>
 Public Class Container
-    Private objContainer As Type
+    Private typContainer As Type
     Private lContent As List(Of Content)
     Private obj As Object
-    Private strDesc As Object = ""
-    Private boolIsLoaded As Object = False
+    Private strDesc As String = ""
+    Private boolIsLoaded As Boolean = False
     Private cDefault As Content
 
-    Private bc As New Address
+    Private adrHelper As New Address
 
     Public ReadOnly Property DefaultContentType() As Content
         Get
@@ -44,14 +44,14 @@ Public Class Container
         ' Each Load starts a new list, so content types added earlier are dropped.
         lContent = New List(Of Content)
         Dim asm As System.Reflection.Assembly = System.Reflection.Assembly.LoadFrom(PluginPath)
-        objContainer = asm.GetType("PrideTro.Search.Container")
-        If IsNothing(objContainer) Then
+        typContainer = asm.GetType("PrideTro.Search.Container")
+        If IsNothing(typContainer) Then
             'not a valid container type -- we probably loaded the wrong file
             boolIsLoaded = False
         Else
-            obj = Activator.CreateInstance(objContainer)
+            obj = Activator.CreateInstance(typContainer)
 
-            Dim prop As PropertyInfo = objContainer.GetProperty("Description")
+            Dim prop As PropertyInfo = typContainer.GetProperty("Description")
             strDesc = prop.GetValue(obj, Nothing)
             'success!!!
             boolIsLoaded = True
@@ -69,19 +69,19 @@ Public Class Container
     ''' </summary>
     Public Function ContainerExists(ByVal Path As String) As Boolean
         Dim paramList() As Object
-        Dim ci As MethodInfo = objContainer.GetMethod("ContainerExists")
+        Dim objMethod As MethodInfo = typContainer.GetMethod("ContainerExists")
         Dim results As Object
         paramList = New Object() {Path}
-        results = ci.Invoke(obj, paramList)
+        results = objMethod.Invoke(obj, paramList)
         Return results
     End Function
 
     Public Function ContentExists(ByVal Path As String) As Boolean
         Dim paramList() As Object
-        Dim ci As MethodInfo = objContainer.GetMethod("ContentExists")
+        Dim objMethod As MethodInfo = typContainer.GetMethod("ContentExists")
         Dim results As Object
         paramList = New Object() {Path}
-        results = ci.Invoke(obj, paramList)
+        results = objMethod.Invoke(obj, paramList)
         Return results
     End Function
 
@@ -140,7 +140,7 @@ Public Class Container
             strTempFolder = Address
         ElseIf atType = AddressType.Document Then
             If IsReadOnly(Address) Then Return False
-            strTempFolder = bc.GetParentFolder(Address)
+            strTempFolder = adrHelper.GetParentFolder(Address)
         End If
 
         Try
@@ -251,7 +251,7 @@ Public Class Container
 
     Public Function CreateContainer(Path As String) As Boolean
         Try
-            Dim objMethod As System.Reflection.MethodInfo = objContainer.GetMethod("CreateContainer")
+            Dim objMethod As System.Reflection.MethodInfo = typContainer.GetMethod("CreateContainer")
             Dim paramList() As Object = {Path}
             objMethod.Invoke(obj, paramList)
             Return True
@@ -260,10 +260,10 @@ Public Class Container
         End Try
     End Function
 
-    Public Function CopyContent(Path As String, NewPath As String, Overwite As Boolean) As Boolean
+    Public Function CopyContent(Path As String, NewPath As String, Overwrite As Boolean) As Boolean
         Try
-            Dim objMethod As System.Reflection.MethodInfo = objContainer.GetMethod("CopyContent")
-            Dim paramList() As Object = {Path, NewPath, Overwite}
+            Dim objMethod As System.Reflection.MethodInfo = typContainer.GetMethod("CopyContent")
+            Dim paramList() As Object = {Path, NewPath, Overwrite}
             objMethod.Invoke(obj, paramList)
             Return True
         Catch
@@ -273,7 +273,7 @@ Public Class Container
 
     Public Function MoveContainer(Path As String, NewPath As String, RemoveProtection As Boolean) As Boolean
         Try
-            Dim objMethod As System.Reflection.MethodInfo = objContainer.GetMethod("MoveContainer")
+            Dim objMethod As System.Reflection.MethodInfo = typContainer.GetMethod("MoveContainer")
             Dim paramList() As Object = {Path, NewPath, RemoveProtection}
             objMethod.Invoke(obj, paramList)
             Return True
@@ -284,7 +284,7 @@ Public Class Container
 
     Public Function MoveContent(Path As String, NewPath As String, RemoveProtection As Boolean) As Boolean
         Try
-            Dim objMethod As System.Reflection.MethodInfo = objContainer.GetMethod("MoveContent")
+            Dim objMethod As System.Reflection.MethodInfo = typContainer.GetMethod("MoveContent")
             Dim paramList() As Object = {Path, NewPath, RemoveProtection}
             objMethod.Invoke(obj, paramList)
             Return True
@@ -295,7 +295,7 @@ Public Class Container
 
     Public Function DeleteContent(ByVal Path As String) As Boolean
         Try
-            Dim objMethod As System.Reflection.MethodInfo = objContainer.GetMethod("DeleteContent")
+            Dim objMethod As System.Reflection.MethodInfo = typContainer.GetMethod("DeleteContent")
             Dim paramList() As Object = {Path}
             objMethod.Invoke(obj, paramList)
             Return True
@@ -306,7 +306,7 @@ Public Class Container
 
     Public Function DeleteContainer(ByVal Path As String, ByVal Recursive As Boolean) As Boolean
         Try
-            Dim objMethod As System.Reflection.MethodInfo = objContainer.GetMethod("DeleteContainer")
+            Dim objMethod As System.Reflection.MethodInfo = typContainer.GetMethod("DeleteContainer")
             Dim paramList() As Object = {Path, Recursive}
             objMethod.Invoke(obj, paramList)
             Return True
@@ -322,10 +322,10 @@ Public Class Container
     Public Function GetContainers(ByVal Path As String) As String()
         Dim paramList() As Object
         Try
-            Dim ci As MethodInfo = objContainer.GetMethod("GetContainers")
+            Dim objMethod As MethodInfo = typContainer.GetMethod("GetContainers")
             Dim results As Object
             paramList = New Object() {Path}
-            results = ci.Invoke(obj, paramList)
+            results = objMethod.Invoke(obj, paramList)
             Return results
         Catch ex As Exception
             Throw New Exception("Access was denied.")
@@ -335,25 +335,25 @@ Public Class Container
 
     Public Function GetContents(ByVal Path As String, ByVal Filter As String, ByVal Recurse As Boolean) As String()
         Dim paramList() As Object
-        Dim ci As MethodInfo = objContainer.GetMethod("GetContents")
+        Dim objMethod As MethodInfo = typContainer.GetMethod("GetContents")
         Dim results As Object
         paramList = New Object() {Path, Filter, Recurse}
-        results = ci.Invoke(obj, paramList)
+        results = objMethod.Invoke(obj, paramList)
         Return results
     End Function
 
     Public Function GetContentBegin(ByVal Path As String) As System.Byte()
         Dim paramList() As Object
-        Dim ci As MethodInfo = objContainer.GetMethod("GetContentBegin")
+        Dim objMethod As MethodInfo = typContainer.GetMethod("GetContentBegin")
         Dim results As Object
         paramList = New Object() {Path}
-        results = ci.Invoke(obj, paramList)
+        results = objMethod.Invoke(obj, paramList)
         Return results
     End Function
 
     Public Function TestContentCreate(ByVal FolderPath As String) As Boolean
         Try
-            Dim objMethod As System.Reflection.MethodInfo = objContainer.GetMethod("TestContentCreate")
+            Dim objMethod As System.Reflection.MethodInfo = typContainer.GetMethod("TestContentCreate")
             Dim result As Object
             Dim paramList() As Object = {FolderPath}
             result = objMethod.Invoke(obj, paramList)
@@ -365,7 +365,7 @@ Public Class Container
 
     Public Function IsReadOnly(ByVal Path As String) As Boolean
         Try
-            Dim objMethod As System.Reflection.MethodInfo = objContainer.GetMethod("IsReadOnly")
+            Dim objMethod As System.Reflection.MethodInfo = typContainer.GetMethod("IsReadOnly")
             Dim result As Object
             Dim paramList() As Object = {Path}
             result = objMethod.Invoke(obj, paramList)
@@ -380,7 +380,7 @@ Public Class Container
     ''' </summary>
     Public Function ClearAttributes(ByVal Path As String) As Boolean
         Try
-            Dim objMethod As System.Reflection.MethodInfo = objContainer.GetMethod("ClearAttributes")
+            Dim objMethod As System.Reflection.MethodInfo = typContainer.GetMethod("ClearAttributes")
             Dim result As Object
             Dim paramList() As Object = {Path}
             result = objMethod.Invoke(obj, paramList)
@@ -392,7 +392,7 @@ Public Class Container
 
     Public Function GetContentAttributes(ByVal Path As String) As Object
         Try
-            Dim objMethod As System.Reflection.MethodInfo = objContainer.GetMethod("GetContentAttributes")
+            Dim objMethod As System.Reflection.MethodInfo = typContainer.GetMethod("GetContentAttributes")
             Dim result As Object
             Dim paramList() As Object = {Path}
             result = objMethod.Invoke(obj, paramList)
@@ -404,7 +404,7 @@ Public Class Container
 
     Public Sub SetContentAttributes(ByVal Path As String, ByVal ObjAttrib As Object)
         Try
-            Dim objMethod As System.Reflection.MethodInfo = objContainer.GetMethod("SetContentAttributes")
+            Dim objMethod As System.Reflection.MethodInfo = typContainer.GetMethod("SetContentAttributes")
             Dim paramList() As Object = {Path, ObjAttrib}
             objMethod.Invoke(obj, paramList)
         Catch
@@ -413,7 +413,7 @@ Public Class Container
 
     Public Function GetContainerAttributes(ByVal Path As String) As Object
         Try
-            Dim objMethod As System.Reflection.MethodInfo = objContainer.GetMethod("GetContainerAttributes")
+            Dim objMethod As System.Reflection.MethodInfo = typContainer.GetMethod("GetContainerAttributes")
             Dim result As Object
             Dim paramList() As Object = {Path}
             result = objMethod.Invoke(obj, paramList)
@@ -427,7 +427,7 @@ Public Class Container
     ''' Unlike SetContentAttributes, failures here propagate to the caller.
     ''' </summary>
     Public Sub SetContainerAttributes(ByVal Path As String, ByVal ObjAttrib As Object)
-        Dim objMethod As System.Reflection.MethodInfo = objContainer.GetMethod("SetContainerAttributes")
+        Dim objMethod As System.Reflection.MethodInfo = typContainer.GetMethod("SetContainerAttributes")
         Dim paramList() As Object = {Path, ObjAttrib}
         objMethod.Invoke(obj, paramList)
     End Sub
@@ -509,15 +509,15 @@ Public Class Container
     ''' path containing characters such as "&amp;" still matches. The comparison is
     ''' case-sensitive, and the first matching entry wins.
     ''' </summary>
-    Private Function FindLogNode(ByVal x As System.Xml.XmlDocument, ByVal Path As Object) As System.Xml.XmlNode
+    Private Function FindLogNode(ByVal x As System.Xml.XmlDocument, ByVal Path As String) As System.Xml.XmlNode
         For Each n As System.Xml.XmlNode In x.SelectNodes("Temp/Logs/Log")
             Dim p As System.Xml.XmlNode = n.SelectSingleNode("Path")
-            If p IsNot Nothing AndAlso p.InnerText = CStr(Path) Then Return n
+            If p IsNot Nothing AndAlso p.InnerText = Path Then Return n
         Next
         Return Nothing
     End Function
 
-    Private Function CreateNodeText(ByVal Path As String, ByVal Id As String) As Object
+    Private Function CreateNodeText(ByVal Path As String, ByVal Id As String) As String
         ' Escaping keeps characters such as "&" and "<" in a path from breaking the XML
         ' inserted through InnerXml.
         Return "<Id>" & Id & "</Id><Path>" & System.Security.SecurityElement.Escape(Path) & "</Path>"
@@ -554,7 +554,7 @@ Public Class Container
     ''' <summary>
     ''' Removes only the log entry; any .brf working copy is left in place.
     ''' </summary>
-    Public Sub RemoveTempLog(ByVal Path)
+    Public Sub RemoveTempLog(ByVal Path As String)
         Dim strTempFolder As String = GetTempFolder()
 
         Dim strLogFile = strTempFolder & "/log.xml"
@@ -583,7 +583,7 @@ End Class
 ''' Container.GetContentType.
 ''' </summary>
 Public Class Content
-    Private objContent As System.Type
+    Private typContent As System.Type
     Public obj As Object
     Private boolIsLoaded As Boolean = False
     Private boolIsDefault As Boolean = False
@@ -623,23 +623,23 @@ Public Class Content
     Public Sub New(ByVal PlugInPath As String)
 
         Dim asm As System.Reflection.Assembly = System.Reflection.Assembly.LoadFrom(PlugInPath)
-        objContent = asm.GetType("PrideTro.Search.Content")
-        If IsNothing(objContent) Then
+        typContent = asm.GetType("PrideTro.Search.Content")
+        If IsNothing(typContent) Then
             'not a valid content type -- we probably loaded the wrong file
             boolIsLoaded = False
         Else
-            obj = Activator.CreateInstance(objContent)
+            obj = Activator.CreateInstance(typContent)
 
-            Dim prop As PropertyInfo = objContent.GetProperty("IsDefault")
+            Dim prop As PropertyInfo = typContent.GetProperty("IsDefault")
             boolIsDefault = prop.GetValue(obj, Nothing)
 
-            prop = objContent.GetProperty("Container")
+            prop = typContent.GetProperty("Container")
             strContainer = prop.GetValue(obj, Nothing)
 
-            prop = objContent.GetProperty("Filter")
+            prop = typContent.GetProperty("Filter")
             strFilter = prop.GetValue(obj, Nothing)
 
-            prop = objContent.GetProperty("Description")
+            prop = typContent.GetProperty("Description")
             strDesc = prop.GetValue(obj, Nothing)
 
             boolIsLoaded = True
@@ -649,10 +649,10 @@ Public Class Content
 
     Public Function IsValid(ByVal Path As String) As Boolean
         Dim paramList() As Object
-        Dim ci As MethodInfo = objContent.GetMethod("IsValid")
+        Dim objMethod As MethodInfo = typContent.GetMethod("IsValid")
         Dim results As Object
         paramList = New Object() {Path}
-        results = ci.Invoke(obj, paramList)
+        results = objMethod.Invoke(obj, paramList)
         Return results
     End Function
 
@@ -661,46 +661,46 @@ Public Class Content
     ''' </summary>
     Public Function FormatContent(ByVal Path As String, ByVal TempPath As String) As Object
         Dim paramList() As Object
-        Dim ci As MethodInfo = objContent.GetMethod("ConvertFormat")
+        Dim objMethod As MethodInfo = typContent.GetMethod("ConvertFormat")
         Dim results As Object
         paramList = New Object() {Path, TempPath}
-        results = ci.Invoke(obj, paramList)
+        results = objMethod.Invoke(obj, paramList)
         Return results
     End Function
 
     Public Function RestoreFormat(ByVal Path As String, ByVal InvalidFormat As Object) As Boolean
         Dim paramList() As Object
-        Dim ci As MethodInfo = objContent.GetMethod("RestoreFormat")
+        Dim objMethod As MethodInfo = typContent.GetMethod("RestoreFormat")
         Dim results As Object
         paramList = New Object() {Path, InvalidFormat}
-        results = ci.Invoke(obj, paramList)
+        results = objMethod.Invoke(obj, paramList)
         Return results
     End Function
 
     Public Function GetContent(ByVal Path As String) As String()
         Dim paramList() As Object
-        Dim ci As MethodInfo = objContent.GetMethod("GetContent")
+        Dim objMethod As MethodInfo = typContent.GetMethod("GetContent")
         Dim results As Object
         paramList = New Object() {Path}
-        results = ci.Invoke(obj, paramList)
+        results = objMethod.Invoke(obj, paramList)
         Return results
     End Function
 
     Public Function FindContent(ByVal Path As String, ByRef Re As Regex, ByRef Content As String()) As Integer()
         Dim paramList() As Object
-        Dim ci As MethodInfo = objContent.GetMethod("FindContent")
+        Dim objMethod As MethodInfo = typContent.GetMethod("FindContent")
         Dim results As Object
         paramList = New Object() {Path, Re, Content}
-        results = ci.Invoke(obj, paramList)
+        results = objMethod.Invoke(obj, paramList)
         Return results
     End Function
 
     Public Function ReplaceContent(ByVal Path As String, ByRef Re As Regex, ByRef Content As String(), ByVal MatchCounts As Integer(), ByVal Replacement As String) As Boolean
         Dim paramList() As Object
-        Dim ci As MethodInfo = objContent.GetMethod("ReplaceContent")
+        Dim objMethod As MethodInfo = typContent.GetMethod("ReplaceContent")
         Dim results As Object
         paramList = New Object() {Path, Re, Content, MatchCounts, Replacement}
-        results = ci.Invoke(obj, paramList)
+        results = objMethod.Invoke(obj, paramList)
 
         Return results
     End Function
@@ -715,7 +715,7 @@ End Class
 ''' must not be Nothing.
 ''' </summary>
 Public Class Place
-    Private Cntnr As Container
+    Private xContainerType As Container
     Private strAddress As String
     Private boolRecurse As Boolean
     Private strOriginalAddress As String
@@ -727,7 +727,7 @@ Public Class Place
 
     Public ReadOnly Property ContainerType() As Container
         Get
-            Return Cntnr
+            Return xContainerType
         End Get
     End Property
 
@@ -805,7 +805,7 @@ Public Class Place
 
     Public ReadOnly Property AddressType() As AddressType
         Get
-            Return Cntnr.GetAddressType(strAddress)
+            Return xContainerType.GetAddressType(strAddress)
         End Get
     End Property
 
@@ -813,7 +813,7 @@ Public Class Place
         strAddress = Address
         strOriginalAddress = Address
         boolRecurse = Recurse
-        Cntnr = ContainerType
+        xContainerType = ContainerType
     End Sub
 End Class
 #End Region

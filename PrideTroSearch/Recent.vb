@@ -43,10 +43,10 @@ Public Class RecentItem
 End Class
 
 Public Class Recent
-   Private wParent As PlacerEngine, lstrRecent As List(Of String)
+   Private se As PlacerEngine, lstrRecent As List(Of String)
 
    Sub New(ByVal Parent As PlacerEngine)
-      Me.wParent = Parent
+      Me.se = Parent
    End Sub
 
    Default Public ReadOnly Property Item(ByVal Index As Integer) As RecentItem
@@ -54,7 +54,7 @@ Public Class Recent
          Dim r As RecentItem
          ' EVERY READ BUILDS A NEW WRAPPER, SO TWO READS OF ONE INDEX GIVE DIFFERENT OBJECTS
          ' FOR THE SAME ADDRESS.
-         r = New RecentItem(Me.wParent, Me, Me.lstrRecent.Item(Index))
+         r = New RecentItem(Me.se, Me, Me.lstrRecent.Item(Index))
          Return r
       End Get
    End Property
@@ -105,7 +105,7 @@ Public Class Recent
 End Class
 
 Public Class Result
-   Public Id As Long = 0, Type As ResultType = 0, Found As Long = 0, Errors As Integer = 0
+   Public Id As Long = 0, Type As ResultType = ResultType.NotSet, Found As Long = 0, Errors As Integer = 0
    Public CurrentPath As String = "", OriginalPath As String = "", Position As String = "", OriginalPosition As String = ""
    Public Message As String = ""
 
