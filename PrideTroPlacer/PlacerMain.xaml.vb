@@ -3,7 +3,7 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Input
 Imports Xml = System.Xml
-Imports Svg = System.Drawing
+Imports Drawing = System.Drawing
 Imports Wnd = System.Windows
 Imports PrideTro.Placer.UI
 Imports PrideTro.Placer.UI.WindowHelper
@@ -16,8 +16,8 @@ Partial Public Class PlacerMain
     ''' that run before that finishes see Nothing.
     ''' </summary>
     Public se As Search.PlacerEngine
-    Private Cntnr As Search.Container
-    Dim bc As New Search.Address
+    Private xContainerType As Search.Container
+    Dim adrHelper As New Search.Address
     Public ilShell As ShellImageList
     Dim pWMain As Wnd.Point
     Public boolOptionsCentered As Boolean = False
@@ -110,9 +110,7 @@ Partial Public Class PlacerMain
     ''' kept, so tPage asks again on its next tick.
     ''' </summary>
     Private Sub GetResultPage(ByVal PageNumber As Integer)
-        Dim lst As List(Of Search.Result)
-        lst = Nothing
-        lst = se.GetResultPage(PageNumber, strSelectedPlace)
+        Dim lst As List(Of Search.Result) = se.GetResultPage(PageNumber, strSelectedPlace)
         lvResults.Items.Clear()
         If lst IsNot Nothing Then
             For Each res As Search.Result In lst
@@ -255,10 +253,8 @@ Partial Public Class PlacerMain
                     ' The summary is set on the item and also written directly into the row's
                     ' TextBlock. Exceptions are swallowed, for example when the row has no
                     ' generated container.
-                    Dim item As New ListViewItem
-                    item = lvPlaces.ItemContainerGenerator.ContainerFromItem(p)
+                    Dim item As ListViewItem = lvPlaces.ItemContainerGenerator.ContainerFromItem(p)
                     Dim sp As StackPanel = GetSummaryContainer(item)
-                    sp = GetSummaryContainer(item)
                     Dim txt As TextBlock = sp.FindName("txtPlaceSummary")
                     Try
                         txt.Text = p.Summary
@@ -329,10 +325,6 @@ Partial Public Class PlacerMain
         tResult.Interval = 100
         If Res.Type = Result.ResultType.Completed Then
             GetPages()
-        Else
-            If Res.Type = Result.ResultType.Completed Or _
-               Res.Type = Result.ResultType.Stopped Then
-            End If
         End If
         btnResults.IsEnabled = True
         miViewAllResults.IsEnabled = True
@@ -365,7 +357,7 @@ Partial Public Class PlacerMain
                     Dim mi As New MenuItem
                     ' The header format "_N name" is parsed back by OpenRecent. The leading
                     ' underscore makes N the access key.
-                    mi.Header = "_" & (i + 1).ToString & " " & bc.GetName(se.Recent.Item(i).ToString, True)
+                    mi.Header = "_" & (i + 1).ToString & " " & adrHelper.GetName(se.Recent.Item(i).ToString, True)
                     mi.AddHandler(MenuItem.ClickEvent, New RoutedEventHandler(AddressOf OpenRecent))
                     m.Items.Add(mi)
                 Next
@@ -525,12 +517,12 @@ Partial Public Class PlacerMain
     Private Function NewSearch() As Boolean
         If se Is Nothing Then Return True
         Dim r As Windows.MessageBoxResult
-        Dim strMesssage As String = ""
-        If se.IsBusy Then strMesssage = "Stop this search? "
+        Dim strMessage As String = ""
+        If se.IsBusy Then strMessage = "Stop this search? "
         StopEditing()
         If Not se.IsSaved Then
-            strMesssage = "Save this search?"
-            r = MessageBox.Show(strMesssage, se.ProductName, MessageBoxButton.YesNoCancel, MessageBoxImage.Question)
+            strMessage = "Save this search?"
+            r = MessageBox.Show(strMessage, se.ProductName, MessageBoxButton.YesNoCancel, MessageBoxImage.Question)
             Select Case r
                 Case Windows.MessageBoxResult.Cancel
                     Return False
@@ -543,7 +535,7 @@ Partial Public Class PlacerMain
                     se.StopSearching()
             End Select
         ElseIf se.IsBusy Then
-            r = MessageBox.Show(strMesssage, se.ProductName, MessageBoxButton.OKCancel, MessageBoxImage.Question)
+            r = MessageBox.Show(strMessage, se.ProductName, MessageBoxButton.OKCancel, MessageBoxImage.Question)
             Select Case r
                 Case Windows.MessageBoxResult.Cancel
                     Return False
@@ -620,8 +612,7 @@ Partial Public Class PlacerMain
         End If
         ShowPlaces(True)
         For intIndex As Integer = 0 To se.Places.Count - 1
-            Dim ExistsInGrid As Boolean = Me.ExistsInGrid(se.Places(intIndex).Address)
-            If Not ExistsInGrid Then
+            If Not ExistsInGrid(se.Places(intIndex).Address) Then
                 AddPlace(intIndex, se.Places(intIndex).Address, se.Places(intIndex).Recurse, _
                          se.Places(intIndex).ResultAddress, se.Places(intIndex).ResultMessage, _
                          se.Places(intIndex).ResultCount, se.GetContainerType("Windows"))
@@ -647,23 +638,21 @@ Partial Public Class PlacerMain
                         ByVal ContainerType As Search.Container)
         Dim AddrType As Search.AddressType = ContainerType.GetAddressType(Path)
         If AddrType <> AddressType.NotFound Then
-            Dim bmp As Svg.Bitmap
-            Dim icn As Svg.Icon
+            Dim icn As Drawing.Icon
             Dim img As System.Windows.Controls.Image
             Dim li As UI.PlaceListItem
             lvPlaces.SelectedItems.Clear()
             li = New UI.PlaceListItem
             icn = UI.ListHelper.GetIcon(ilShell, Path, ilszIconSize, True)
-            bmp = icn.ToBitmap
             img = UI.ListHelper.GetImageFromIcon(icn)
             li.IconSource = img.Source
             If AddrType = AddressType.Folder Then
-                li.Name = bc.GetName(bc.RightTrimSlash(Path), True)
+                li.Name = adrHelper.GetName(adrHelper.RightTrimSlash(Path), True)
                 li.SubfolderOptionVisibility = Windows.Visibility.Visible
                 ' The Subfolders column appears as soon as a folder place is added.
                 ShowColumn(gvcSubfolders)
             Else
-                li.Name = bc.GetName(bc.RightTrimSlash(Path), False)
+                li.Name = adrHelper.GetName(adrHelper.RightTrimSlash(Path), False)
                 li.SubfolderOptionVisibility = Windows.Visibility.Hidden
             End If
             li.IsFolder = (AddrType = AddressType.Folder)
@@ -686,22 +675,20 @@ Partial Public Class PlacerMain
     Private Sub ShowItem(ByVal Res As Search.Result)
         ' Joins the path and position and trims any trailing slash. For example, "C:\a\" with
         ' "b.txt" gives "C:\a\b.txt", and "C:\a\" with an empty position gives "C:\a".
-        Dim FullName As String = bc.RightTrimSlash(bc.RightTrimSlash(Res.CurrentPath) & "\" & Res.Position)
-        Dim ico As Svg.Icon = Nothing
-        ico = UI.ListHelper.GetIcon(ilShell, FullName, ilszIconSize, True)
+        Dim FullName As String = adrHelper.RightTrimSlash(adrHelper.RightTrimSlash(Res.CurrentPath) & "\" & Res.Position)
+        Dim ico As Drawing.Icon = UI.ListHelper.GetIcon(ilShell, FullName, ilszIconSize, True)
         Dim li As New UI.ListItem
-        Dim se As New Search.Container
-        se = Me.se.Places.GetPlaceByAddress(strSelectedPlace).ContainerType
+        Dim xContainerType As Search.Container = se.Places.GetPlaceByAddress(strSelectedPlace).ContainerType
         If Res.Type = Result.ResultType.ErrorResult Or _
-           se.GetAddressType(FullName) = AddressType.NotFound Then
+           xContainerType.GetAddressType(FullName) = AddressType.NotFound Then
             ' Error results and paths that no longer exist get a pale red background.
             li.BackgroundColor = "#FFFFF0F0"
         End If
-        Dim resType As Search.AddressType = se.GetAddressType(FullName)
+        Dim resType As Search.AddressType = xContainerType.GetAddressType(FullName)
         If resType = AddressType.Document Then
-            li.Name = bc.GetName(FullName, False)
+            li.Name = adrHelper.GetName(FullName, False)
         Else
-            li.Name = bc.GetName(FullName, True)
+            li.Name = adrHelper.GetName(FullName, True)
         End If
         Dim BmpSrc As Wnd.Media.Imaging.BitmapSource = _
             Interop.Imaging.CreateBitmapSourceFromHIcon(ico.Handle, Int32Rect.Empty, Media.Imaging.BitmapSizeOptions.FromEmptyOptions())
@@ -854,7 +841,7 @@ Partial Public Class PlacerMain
                     btnUndo.IsEnabled = se.HasBackups
                     se.IsSaved = True
                 End If
-                strLastFolderAddress = bc.GetParentFolder(Addresses(0))
+                strLastFolderAddress = adrHelper.GetParentFolder(Addresses(0))
                 Return state
             ElseIf Addresses.Length > 1 Then
                 For Each strAddress As String In Addresses
@@ -941,8 +928,7 @@ Partial Public Class PlacerMain
                     ShowColumn(gvcSummary)
                     ' A hidden Summary column has width 0. It then takes half the Place width, and
                     ' Place keeps the other half, for example 260 becomes 130 and 130.
-                    If gvcSummary.Width > 0 Then
-                    Else
+                    If Not gvcSummary.Width > 0 Then
                         gvcSummary.Width = gvcPlace.Width / 2
                         gvcPlace.Width = gvcSummary.Width
                     End If
@@ -1029,9 +1015,9 @@ Partial Public Class PlacerMain
                 editCurrent.Text = li.Address
             Else
                 If i = AddressType.Document Then
-                    editCurrent.Text = bc.GetName(li.Address, HasExtension)
+                    editCurrent.Text = adrHelper.GetName(li.Address, HasExtension)
                 Else
-                    editCurrent.Text = bc.GetName(li.Address, True)
+                    editCurrent.Text = adrHelper.GetName(li.Address, True)
                 End If
             End If
         End If
@@ -1041,9 +1027,9 @@ Partial Public Class PlacerMain
         For Each p As UI.ListItem In lv.Items
             If p.Address = OriginalAddress Then
                 If at = AddressType.Document Then
-                    p.Name = bc.GetName(NewAddress, False)
+                    p.Name = adrHelper.GetName(NewAddress, False)
                 Else
-                    p.Name = bc.GetName(NewAddress, True)
+                    p.Name = adrHelper.GetName(NewAddress, True)
                 End If
                 p.Address = NewAddress
                 lv.Items.Refresh()
@@ -1060,14 +1046,13 @@ Partial Public Class PlacerMain
         Dim NewAddress As String = editCurrent.Text
         Dim li As UI.ListItem = editCurrent.DataContext
         Dim OldAddress As String = li.Address
-        Dim Place As Search.Place = Nothing
-        Place = se.Places.GetPlaceByAddress(strSelectedPlace)
-        Dim Cntnr As Search.Container = Place.ContainerType
+        Dim Place As Search.Place = se.Places.GetPlaceByAddress(strSelectedPlace)
+        Dim xContainerType As Search.Container = Place.ContainerType
         ' A name edit keeps the folder and the old extension. For example, "C:\d\old.txt" edited
         ' to "new" becomes "C:\d\new.txt".
-        If Not IsAddressEdit Then NewAddress = bc.GetParentFolder(li.Address) & "\" & NewAddress & Cntnr.GetExtension(li.Address)
-        Dim OldAddressType As Search.AddressType = Cntnr.GetAddressType(OldAddress)
-        Dim NewAddressType As Search.AddressType = Cntnr.GetAddressType(NewAddress)
+        If Not IsAddressEdit Then NewAddress = adrHelper.GetParentFolder(li.Address) & "\" & NewAddress & xContainerType.GetExtension(li.Address)
+        Dim OldAddressType As Search.AddressType = xContainerType.GetAddressType(OldAddress)
+        Dim NewAddressType As Search.AddressType = xContainerType.GetAddressType(NewAddress)
         If OldAddress <> NewAddress Then
             ' The old path is gone and the new one exists, so the item is only pointed at it and
             ' nothing is renamed.
@@ -1078,16 +1063,16 @@ Partial Public Class PlacerMain
             ElseIf NewAddressType = AddressType.NotFound Then
                 Dim r As MessageBoxResult = MessageBox.Show("Do you want to rename the " & _
                                                             OldAddressType.ToString.ToLower & _
-                                                            " '" & bc.GetName(OldAddress, True) & _
-                                                            "' to '" & bc.GetName(NewAddress, True) & "'?", _
+                                                            " '" & adrHelper.GetName(OldAddress, True) & _
+                                                            "' to '" & adrHelper.GetName(NewAddress, True) & "'?", _
                                                             "Rename Item", _
                                                             MessageBoxButton.OKCancel, _
                                                             MessageBoxImage.Question)
                 If r = Windows.MessageBoxResult.OK Then
                     If OldAddressType = AddressType.Document Then
-                        boolIsDone = Cntnr.RenameItem(OldAddress, NewAddress, False)
+                        boolIsDone = xContainerType.RenameItem(OldAddress, NewAddress, False)
                     Else
-                        boolIsDone = Cntnr.RenameItem(OldAddress, NewAddress, True)
+                        boolIsDone = xContainerType.RenameItem(OldAddress, NewAddress, True)
                     End If
                 End If
             Else
@@ -1111,17 +1096,17 @@ Partial Public Class PlacerMain
                 li.Address = NewAddress
                 RenameInListView(lvPlaces, OldAddress, NewAddress, NewAddressType)
                 RenameInListView(lvResults, OldAddress, NewAddress, NewAddressType)
-                Dim icn As Svg.Icon = UI.ListHelper.GetIcon(ilShell, NewAddress, ilszIconSize, True)
+                Dim icn As Drawing.Icon = UI.ListHelper.GetIcon(ilShell, NewAddress, ilszIconSize, True)
                 li.IconSource = UI.ListHelper.GetImageFromIcon(icn).Source
                 OldAddress = NewAddress
             End If
         End If
         ' The editor ends up showing the name of the final address, which is the new one on
         ' success and the old one otherwise.
-        If Cntnr.GetAddressType(OldAddress) = AddressType.Document Then
-            editCurrent.Text = bc.GetName(bc.RightTrimSlash(OldAddress), False)
+        If xContainerType.GetAddressType(OldAddress) = AddressType.Document Then
+            editCurrent.Text = adrHelper.GetName(adrHelper.RightTrimSlash(OldAddress), False)
         Else
-            editCurrent.Text = bc.GetName(bc.RightTrimSlash(OldAddress), True)
+            editCurrent.Text = adrHelper.GetName(adrHelper.RightTrimSlash(OldAddress), True)
         End If
         Return boolIsDone
     End Function
@@ -1216,7 +1201,7 @@ Partial Public Class PlacerMain
         tb.Text = tb.Text.Substring(0, i) & tb.Text.Substring(i + tb.SelectionLength)
         tb.Text = tb.Text.Insert(i, WindowHelper.WindowsBreak)
         i += WindowHelper.WindowsBreak.Length
-        tb.SelectionStart = CInt(i)
+        tb.SelectionStart = i
     End Sub
 
     Private Sub HideMulti(ByVal rd As RowDefinition)
@@ -1291,7 +1276,7 @@ Partial Public Class PlacerMain
             If sfdSearch.ShowDialog = Forms.DialogResult.OK Then
                 If se.Save(sfdSearch.FileName) Then
                     ChangeTitle()
-                    strLastFolderAddress = bc.GetParentFolder(sfdSearch.FileName)
+                    strLastFolderAddress = adrHelper.GetParentFolder(sfdSearch.FileName)
                     FillRecentMenus()
                 End If
             Else
@@ -1347,15 +1332,13 @@ Partial Public Class PlacerMain
     End Sub
 
     Private Sub SplitContextMenu(ByVal SplitButton As Control)
-        Dim btn As Control = SplitButton
-        btn.ContextMenu.PlacementTarget = SplitButton
-        btn.ContextMenu.Placement = Primitives.PlacementMode.Bottom
-        btn.ContextMenu.IsOpen = True
+        SplitButton.ContextMenu.PlacementTarget = SplitButton
+        SplitButton.ContextMenu.Placement = Primitives.PlacementMode.Bottom
+        SplitButton.ContextMenu.IsOpen = True
     End Sub
 
     Private Sub btnResults_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
-        Dim strResultList As String = ""
-        strResultList = se.Places.GetPlaceByAddress(strSelectedPlace).ResultAddress
+        Dim strResultList As String = se.Places.GetPlaceByAddress(strSelectedPlace).ResultAddress
         OpenPage(strResultList)
     End Sub
 
@@ -1373,13 +1356,12 @@ Partial Public Class PlacerMain
 
     Private Sub ResizeLists(ByVal Size As ImageListSize)
         ilszIconSize = Size
-        UI.ListHelper.ResizePlaces(ilShell, lvPlaces, Size, Cntnr)
-        UI.ListHelper.ResizeResults(ilShell, lvResults, Size, Cntnr)
+        UI.ListHelper.ResizePlaces(ilShell, lvPlaces, Size, xContainerType)
+        UI.ListHelper.ResizeResults(ilShell, lvResults, Size, xContainerType)
     End Sub
 
     Private Sub miViewAllResults_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
-        Dim strPagesFile As String = ""
-        strPagesFile = se.MergeResults("")
+        Dim strPagesFile As String = se.MergeResults("")
         OpenPage(strPagesFile)
     End Sub
 
@@ -1418,7 +1400,7 @@ Partial Public Class PlacerMain
             ElseIf e.Key = Input.Key.O Then
                 ShowOpenDialog()
             ElseIf e.Key = Input.Key.S Then
-                Dim boolHasSaved As Boolean = Save(False)
+                Save(False)
                 Me.tbSearch.Focus()
             ElseIf e.Key = Input.Key.T Then
                 Settings()
@@ -1506,9 +1488,8 @@ Partial Public Class PlacerMain
             Case Input.Key.Enter
                 OpenPage(li.Address)
             Case Input.Key.Delete
-                Dim se As New Search.Container
-                se = Me.se.Places.GetPlaceByAddress(strSelectedPlace).ContainerType
-                UI.ListHelper.DeleteSelected(Me, lvPlaces, se)
+                Dim xContainerType As Search.Container = se.Places.GetPlaceByAddress(strSelectedPlace).ContainerType
+                UI.ListHelper.DeleteSelected(Me, lvPlaces, xContainerType)
         End Select
     End Sub
 
@@ -1519,9 +1500,8 @@ Partial Public Class PlacerMain
             Case Input.Key.Enter
                 OpenPage(li.Address)
             Case Input.Key.Delete
-                Dim se As New Search.Container
-                se = Me.se.Places.GetPlaceByAddress(strSelectedPlace).ContainerType
-                UI.ListHelper.DeleteSelected(Me, lvResults, se)
+                Dim xContainerType As Search.Container = se.Places.GetPlaceByAddress(strSelectedPlace).ContainerType
+                UI.ListHelper.DeleteSelected(Me, lvResults, xContainerType)
         End Select
     End Sub
 
@@ -1598,12 +1578,12 @@ Partial Public Class PlacerMain
     End Sub
 
     Private Sub PlacerMain_Initialized(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Initialized
-        Dim DefaultSize As Svg.Size = My.Settings.MainSize
+        Dim DefaultSize As Drawing.Size = My.Settings.MainSize
         If Me.Width > 0 Then
             Me.Width = DefaultSize.Width
             Me.Height = DefaultSize.Height
         End If
-        Dim DefaultPosition As Svg.Point = My.Settings.MainPos
+        Dim DefaultPosition As Drawing.Point = My.Settings.MainPos
         ' The saved position is only used when both coordinates are positive, so an unset (0,0)
         ' setting keeps WPF's own placement.
         If DefaultPosition.X > 0 And DefaultPosition.Y > 0 Then
@@ -1664,7 +1644,7 @@ Partial Public Class PlacerMain
     ''' </summary>
     Private Sub CreateSearch()
         se = New Search.PlacerEngine
-        Cntnr = se.GetContainerType("Windows")
+        xContainerType = se.GetContainerType("Windows")
         AddHandler se.ResultSent, AddressOf GetResult
         AddHandler se.Changed, AddressOf SearchChanged
         AddHandler se.Cleared, AddressOf SearchCleared
