@@ -135,7 +135,6 @@ Partial Public Class About
 
         pnlHelpButtons.Visibility = Windows.Visibility.Collapsed
         pnlAboutButtons.Visibility = Windows.Visibility.Collapsed
-        pnlHelpButtons.Visibility = Windows.Visibility.Collapsed
 
         HideAll()
 

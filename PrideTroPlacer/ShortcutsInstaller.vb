@@ -50,17 +50,17 @@ Public Class ShortcutsInstaller
 	Private ReadOnly Property ShortcutName() As String
 		Get
 			If _name Is Nothing Then
-				Dim assembly__1 As Assembly = Assembly.GetExecutingAssembly()
+				Dim executingAssembly As Assembly = Assembly.GetExecutingAssembly()
 				Dim attribute As Object
 				Try
 					' A missing title attribute makes the (0) index throw. The empty Catch then
 					' leaves _name Nothing, so the assembly name is used.
-					attribute = assembly__1.GetCustomAttributes(GetType(AssemblyTitleAttribute), False)(0)
+					attribute = executingAssembly.GetCustomAttributes(GetType(AssemblyTitleAttribute), False)(0)
 					_name = (DirectCast(attribute, AssemblyTitleAttribute)).Title
 				Catch
 				End Try
 				If _name Is Nothing OrElse _name.Trim() = String.Empty Then
-					_name = assembly__1.GetName().Name
+					_name = executingAssembly.GetName().Name
 				End If
 			End If
 
@@ -78,10 +78,10 @@ Public Class ShortcutsInstaller
 	Private ReadOnly Property ShortcutDescription() As String
 		Get
 			If _description Is Nothing Then
-				Dim assembly__1 As Assembly = Assembly.GetExecutingAssembly()
+				Dim executingAssembly As Assembly = Assembly.GetExecutingAssembly()
 				Dim attribute As Object
 				Try
-					attribute = assembly__1.GetCustomAttributes(GetType(AssemblyDescriptionAttribute), False)(0)
+					attribute = executingAssembly.GetCustomAttributes(GetType(AssemblyDescriptionAttribute), False)(0)
 					_description = (DirectCast(attribute, AssemblyDescriptionAttribute)).Description
 				Catch
 				End Try

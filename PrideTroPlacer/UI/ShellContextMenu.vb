@@ -449,10 +449,9 @@ Public Class ShellContextMenu
             If pidlFolder <> IntPtr.Zero Then
                 ' Get the IShellFolder for the folder that contains the item we're dealing with.
                 ' We need the handle to bind to it...
-                Dim mIID_IShellFolder As New Guid("000214E6-0000-0000-C000-000000000046")
                 Dim item As IShellFolder = Nothing
                 Try
-                    deskTopFolder.BindToObject(pidlFolder, IntPtr.Zero, mIID_IShellFolder, item)
+                    deskTopFolder.BindToObject(pidlFolder, IntPtr.Zero, IID_IShellFolder, item)
                 Catch ex As Exception
                     Marshal.ReleaseComObject(deskTopFolder)
                     ' pidlFolder is freed here because this Return skips the normal free further
@@ -489,12 +488,10 @@ Public Class ShellContextMenu
                                 ' Force the exit of the loop...
                                 iListDone = True
                             Else
-                                Dim Rest As Boolean
                                 ' Each child pidl is offered to GetContextMenu, which shows the
                                 ' menu only for the child whose file name matches Address. True
                                 ' ends the walk after the first match.
-                                Rest = GetContextMenu(se, hwnd, lv, ListItem, Address, rgelt, item, ReceivingWindow, ct)
-                                If Rest = True Then
+                                If GetContextMenu(se, hwnd, lv, ListItem, Address, rgelt, item, ReceivingWindow, ct) Then
                                     iListDone = True
                                 End If
                             End If
@@ -571,14 +568,13 @@ Public Class ShellContextMenu
                 If iContextMenuPtr3 <> IntPtr.Zero Then Marshal.Release(iContextMenuPtr3)
 
                 If iContextMenu IsNot Nothing Then
-                    Dim hPopupMenu As New IntPtr
-                    hPopupMenu = ShellContextMenu.CreatePopupMenu()
+                    Dim hPopupMenu As IntPtr = ShellContextMenu.CreatePopupMenu()
                     ''// Possible additional values: CMF_DVFILE | CMF_ITEMMENU | CMF_EXTENDEDVERBS | CMF_RECOMMENDEDONLY | CMF_OPTIMIZEFORINVOKE | CMF_INCLUDESTATIC
                     Dim extraFlags As CMF = CMF.EXTENDEDVERBS
                     ' Ids run from 1 up to &H7FFF. Id 0 stays free because TrackPopupMenu returns
                     ' 0 when nothing is chosen. CANRENAME lets the handler offer Rename, and
                     ' EXTENDEDVERBS adds the entries normally shown only with Shift held.
-                    iContextMenu.QueryContextMenu(hPopupMenu, 0, 1, &H7FFF, CMF.EXPLORE Or CMF.CANRENAME Or extraFlags)
+                    iContextMenu.QueryContextMenu(hPopupMenu, 0, CMD_FIRST, &H7FFF, CMF.EXPLORE Or CMF.CANRENAME Or extraFlags)
 
                     '// Note: TPM_RETURNCMD is set so that the function returns the resulting menu id or 0 if user selects nothing
                     Dim iCommand As Integer = ShellContextMenu.TrackPopupMenu(hPopupMenu, TPM_RETURNCMD Or TPM_RIGHTBUTTON Or TPM_LEFTALIGN, CInt(Math.Round(MousePosition.X)), CInt(Math.Round(MousePosition.Y)), 0, hReceivingWindow, Nothing)
@@ -589,7 +585,7 @@ Public Class ShellContextMenu
                         ' The handler's rename and delete entries, told by their verbs, go to the
                         ' list's own rename and delete handling. Any other nonzero id is passed to
                         ' InvokeCommand.
-                        Dim strVerb As String = GetCommandString(iContextMenu, CUInt(iCommand - 1), True)
+                        Dim strVerb As String = GetCommandString(iContextMenu, CUInt(iCommand - CMD_FIRST), True)
                         If strVerb = "rename" Then
                             Call ListHelper.RenameSelected(Parent, lv)
                         Else
@@ -602,15 +598,14 @@ Public Class ShellContextMenu
                                 Invoke.cbSize = Marshal.SizeOf(Invoke)
                                 Invoke.hwnd = hReceivingWindow
                                 ' TrackPopupMenu returns the id the menu was filled with, and
-                                ' QueryContextMenu numbered those ids from 1, so subtracting 1
-                                ' gives the handler's own command offset. A returned 5 is sent as
-                                ' offset 4. MAKEINTRESOURCE passes it as a number in lpVerb, not
-                                ' as a verb string.
-                                Invoke.lpVerb = CType(MAKEINTRESOURCE(iCommand - 1), IntPtr)
+                                ' QueryContextMenu numbered those ids from CMD_FIRST (1), so
+                                ' subtracting it gives the handler's own command offset. A
+                                ' returned 5 is sent as offset 4. MAKEINTRESOURCE passes it as a
+                                ' number in lpVerb, not as a verb string.
+                                Invoke.lpVerb = CType(MAKEINTRESOURCE(iCommand - CMD_FIRST), IntPtr)
                                 Invoke.lpParameters = IntPtr.Zero
                                 Invoke.lpDirectory = IntPtr.Zero
-                                ' 1 is SW.SHOWNORMAL for any window the command opens.
-                                Invoke.nShow = 1
+                                Invoke.nShow = SW.SHOWNORMAL
                                 iContextMenu.InvokeCommand(Invoke)
                             End If
 

@@ -14,16 +14,16 @@ Namespace UI
         End Property
         Private strDisplay As String
 
-        Public ReadOnly Property Extention() As String
+        Public ReadOnly Property Extension() As String
             Get
-                Return strExtention
+                Return strExtension
             End Get
         End Property
-        Private strExtention As String
+        Private strExtension As String
 
         Public Sub New(display As String, ByVal [extension] As String)
             strDisplay = display
-            strExtention = [extension]
+            strExtension = [extension]
         End Sub
     End Class
 
@@ -183,7 +183,7 @@ Namespace UI
             For Each item As FilterEntry In Me.filter
                 ' Each entry becomes "display\0pattern\0". The string marshaller appends one more
                 ' terminator, which gives the double null that ends the filter list.
-                builder.AppendFormat("{0}" & ChrW(0) & "{1}" & ChrW(0), item.Display, item.Extention)
+                builder.AppendFormat("{0}" & ChrW(0) & "{1}" & ChrW(0), item.Display, item.Extension)
             Next
 
             Return builder.ToString()
@@ -193,11 +193,11 @@ Namespace UI
         Private filter As New List(Of FilterEntry)()
 
         Private strContent As String = ""
-        Private strAddress As New List(Of String)()
+        Private lstrAddress As New List(Of String)()
 
         Public ReadOnly Property Address() As List(Of String)
             Get
-                Return strAddress
+                Return lstrAddress
             End Get
         End Property
 
@@ -231,9 +231,9 @@ Namespace UI
             ' layout, which here includes pvReserved, dwReserved and FlagsEx. FlagsEx stays zero.
             ofn.structSize = Marshal.SizeOf(ofn)
 
-            ' The buffer holds 260 characters, the same as OFS_MAXPATHNAME. maxFile must equal
-            ' this buffer length.
-            ofn.[file] = New String(New Char(259) {})
+            ' The buffer holds OFS_MAXPATHNAME (260) characters. maxFile must equal this buffer
+            ' length.
+            ofn.[file] = New String(New Char(OpenFileNameFlags.OFS_MAXPATHNAME - 1) {})
             ofn.title = "Open"
             ofn.maxFile = ofn.[file].Length
 
@@ -249,12 +249,12 @@ Namespace UI
             ' delegate. The field is Shared, so creating another dialog replaces it.
             ofn.hook = Marshal.GetFunctionPointerForDelegate(KeepAliveDelegate)
 
-            ' &H10980320 combines OFN_FORCESHOWHIDDEN (&H10000000), OFN_ENABLESIZING (&H800000),
-            ' OFN_NODEREFERENCELINKS (&H100000), OFN_EXPLORER (&H80000), OFN_ALLOWMULTISELECT
-            ' (&H200), OFN_NOVALIDATE (&H100) and OFN_ENABLEHOOK (&H20). OFN_ENABLEHOOK makes the
-            ' dialog call HookProc, and OFN_EXPLORER is needed for the CDN_ notifications it
-            ' handles.
-            ofn.flags = &H10980320
+            ' OFN_ENABLEHOOK makes the dialog call HookProc, and OFN_EXPLORER is needed for the CDN_
+            ' notifications it handles.
+            ofn.flags = OpenFileNameFlags.OFN_FORCESHOWHIDDEN Or OpenFileNameFlags.OFN_ENABLESIZING Or _
+                OpenFileNameFlags.OFN_NODEREFERENCELINKS Or OpenFileNameFlags.OFN_EXPLORER Or _
+                OpenFileNameFlags.OFN_ALLOWMULTISELECT Or OpenFileNameFlags.OFN_NOVALIDATE Or _
+                OpenFileNameFlags.OFN_ENABLEHOOK
 
             ofn.owner = pWindow
 
@@ -281,14 +281,14 @@ Namespace UI
             ' returns no paths.
             If msg = OpenFileNameEvents.WM_DESTROY Then
                 If Not boolSel Then
-                    Me.strAddress.Clear()
+                    Me.lstrAddress.Clear()
                 End If
             End If
 
             If msg = OpenFileNameEvents.WM_NOTIFY Then
                 Dim ptr As IntPtr = lParam
 
-                Dim NotifyHeader As New NMHDR()
+                Dim NotifyHeader As NMHDR
 
                 ' [System.AccessViolationException] = {"试图读取或写入受保护的内存。这通常指示其他内存已损坏。"}
                 ' 只是偶尔
@@ -352,10 +352,10 @@ Namespace UI
                             ArrString = Me.strContent.Replace(""" """, ";").Split(";"c)
                             ' Address is rebuilt on every selection change, so it holds only the
                             ' latest selection.
-                            strAddress.Clear()
+                            lstrAddress.Clear()
                             For i As Integer = 0 To ArrString.Length - 1
                                 ArrString(i) = ArrString(i).Replace("""", "")
-                                strAddress.Add(strPath & "\" & ArrString(i))
+                                lstrAddress.Add(strPath & "\" & ArrString(i))
                             Next
                         End If
                     End If
