@@ -25,9 +25,9 @@ namespace PrideTro.Search
         {
             System.IO.Directory.CreateDirectory(Path);
         }
-        public void CopyContent(string Path, string NewPath, bool Overwite)
+        public void CopyContent(string Path, string NewPath, bool Overwrite)
         {
-            System.IO.File.Copy(Path, NewPath, Overwite);
+            System.IO.File.Copy(Path, NewPath, Overwrite);
         }
         /// <summary>
         /// When RemoveProtection is set, the attributes are read before clearing them and reapplied

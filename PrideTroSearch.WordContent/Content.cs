@@ -78,8 +78,7 @@ namespace PrideTro.Search
     private string GetDocument(string Path)
     {
       string strGet = "";
-      string path = Path;
-      FileStream fileStream = new FileStream(path, FileMode.Open, FileAccess.Read, FileShare.Read);
+      FileStream fileStream = new FileStream(Path, FileMode.Open, FileAccess.Read, FileShare.Read);
       try
       {
         string partUriDocument = "word/document.xml";
@@ -312,8 +311,7 @@ namespace PrideTro.Search
       try
       {
         FileStream fileStream = new FileStream(Path, FileMode.Open, FileAccess.Read, FileShare.None);
-        char[] charArrayPfh = new Char[2];
-        charArrayPfh = "PK".ToCharArray();
+        char[] charArrayPfh = "PK".ToCharArray();
         char[] charArrayFile = new Char[2];
 
         TextReader readStream = new StreamReader(fileStream);
@@ -339,10 +337,10 @@ namespace PrideTro.Search
       object lngFormat;
       try
       {
-        object oDocument = (object)Path;
-        object oTemp = (object)TempPath;
+        object oDocument = Path;
+        object oTemp = TempPath;
         object oMissing = System.Reflection.Missing.Value;
-        object wdSaveFormatDefault = (object)Microsoft.Office.Interop.Word.WdSaveFormat.wdFormatDocumentDefault;
+        object wdSaveFormatDefault = Microsoft.Office.Interop.Word.WdSaveFormat.wdFormatDocumentDefault;
         Microsoft.Office.Interop.Word.Document doc = wordApp.Documents.Open(
          ref oDocument, ref oMissing, ref oMissing, ref oMissing, ref oMissing, ref oMissing,
          ref oMissing, ref oMissing, ref oMissing, ref oMissing, ref oMissing, ref oMissing,
@@ -370,11 +368,11 @@ namespace PrideTro.Search
       bool boolSuccess = false;
       try
       {
-        object oDocument = (object)Path;
-        object oTemp = (object)Path;
+        object oDocument = Path;
+        object oTemp = Path;
         object oMissing = System.Reflection.Missing.Value;
         // A -1 from a failed conversion does not name a save format.
-        object wdSaveFormat = (object)(Microsoft.Office.Interop.Word.WdSaveFormat)Format;
+        object wdSaveFormat = (Microsoft.Office.Interop.Word.WdSaveFormat)Format;
         Microsoft.Office.Interop.Word.Document doc = wordApp.Documents.Open(
          ref oDocument, ref oMissing, ref oMissing, ref oMissing, ref oMissing, ref oMissing,
          ref oMissing, ref oMissing, ref oMissing, ref oMissing, ref oMissing, ref oMissing,
