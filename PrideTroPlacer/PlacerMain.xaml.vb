@@ -199,7 +199,6 @@ Partial Public Class PlacerMain
             ' If no place row matches OriginalPath, p stays this detached item and the summary
             ' code below fails inside its Try.
             Dim p As New UI.PlaceListItem
-            intIndex = 0
             For intIndex = 0 To lvPlaces.Items.Count - 1
                 CheckLocation(res)
                 p = lvPlaces.Items(intIndex)
@@ -305,8 +304,7 @@ Partial Public Class PlacerMain
     Private Sub CheckLocation(ByVal Res As Search.Result)
         If Res.Type = Result.ResultType.Total Then
             Dim intIndex As Integer
-            Dim p As New UI.PlaceListItem
-            intIndex = 0
+            Dim p As UI.PlaceListItem
             For intIndex = 0 To lvPlaces.Items.Count - 1
                 p = lvPlaces.Items(intIndex)
                 If p.Address = Res.OriginalPath Then
@@ -1010,11 +1008,11 @@ Partial Public Class PlacerMain
             Dim li As UI.ListItem = editCurrent.DataContext
             If lv.Name = "lvPlaces" Then strSelectedPlace = li.Address
             Dim p As Search.Place = se.Places.GetPlaceByAddress(strSelectedPlace)
-            Dim i As Search.AddressType = p.ContainerType.GetAddressType(li.Address)
+            Dim atItem As Search.AddressType = p.ContainerType.GetAddressType(li.Address)
             If EditAddress Then
                 editCurrent.Text = li.Address
             Else
-                If i = AddressType.Document Then
+                If atItem = AddressType.Document Then
                     editCurrent.Text = adrHelper.GetName(li.Address, HasExtension)
                 Else
                     editCurrent.Text = adrHelper.GetName(li.Address, True)
